@@ -233,7 +233,7 @@ Public Class SelravioCrypto
     ReadOnly Property Hash(ByVal String2Hash As String, Optional ByVal HashType As Integer = HashTypes.SHA1) As Byte()
         Get
             On Error Resume Next
-            Dim HashThis As Byte() = TextStringToByteArray(String2Hash)
+            Dim HashThis As Byte() = Crypto.Str2ByteArray(String2Hash)
             Dim myalg = Nothing
             'the user entry is actually a string from enumerations, so it is converted to an integer
             Select Case HashType
@@ -878,7 +878,7 @@ Public Class SelravioCrypto
             myObj.forcetimestamp = True
             If Err.Number = 0 Then
                 resultstring = myObj.POSTURL(URL, hexstring, "")
-                returnstring = StrToByteArray(resultstring)
+                returnstring = Crypto.Str2ByteArray(resultstring)
                 returnByteArry = returnstring
 
             End If

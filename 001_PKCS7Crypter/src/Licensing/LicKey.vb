@@ -122,7 +122,7 @@ Friend Class LicKey
             On Error Resume Next
             Err.Clear()
 
-            Dim COnst_year As Integer = 4
+            Dim COnst_year As DateInterval = DateInterval.Day
 
             Dim LD1 As System.DateTime
             LD1 = Now

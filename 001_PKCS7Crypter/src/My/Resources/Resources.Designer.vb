@@ -91,5 +91,25 @@ Namespace My.Resources
                 Return CType(obj,Byte())
             End Get
         End Property
+        
+        '<summary>
+        '  Ищет локализованный ресурс типа System.Drawing.Bitmap.
+        '</summary>
+        Friend ReadOnly Property egypt() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("egypt", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
+        
+        '<summary>
+        '  Ищет локализованный ресурс типа System.Drawing.Bitmap.
+        '</summary>
+        Friend ReadOnly Property Selravio_neu_cmyk_300dpi() As System.Drawing.Bitmap
+            Get
+                Dim obj As Object = ResourceManager.GetObject("Selravio_neu_cmyk_300dpi", resourceCulture)
+                Return CType(obj,System.Drawing.Bitmap)
+            End Get
+        End Property
     End Module
 End Namespace

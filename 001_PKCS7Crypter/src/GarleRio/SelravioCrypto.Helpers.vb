@@ -1,0 +1,44 @@
+Namespace GarleRio
+Partial Public Class SelravioCrypto
+
+    Private Shared ReadOnly PinCache As New Dictionary(Of String, String)
+
+    ''' <summary>
+    ''' Upper-case hex; with Reverse the bytes are taken last first, so GetSerialNumber reads as
+    ''' SerialNumber.
+    ''' </summary>
+    Private Shared Function Bytes2hex(ByVal Input As Byte(), ByVal Reverse As Boolean) As String
+        Dim Ordered As Byte() = CType(Input.Clone(), Byte())
+        If Reverse Then Array.Reverse(Ordered)
+        Return BitConverter.ToString(Ordered).Replace("-", "")
+    End Function
+
+    ''' <summary>
+    ''' PINs kept in memory by certificate thumbprint for this process; "" when none is kept.
+    ''' </summary>
+    Private Shared Property PermCache(ByVal Thumbprint As String) As String
+        Get
+            SyncLock PinCache
+                If PinCache.ContainsKey(Thumbprint) Then Return PinCache(Thumbprint)
+                Return ""
+            End SyncLock
+        End Get
+        Set(ByVal value As String)
+            SyncLock PinCache
+                PinCache(Thumbprint) = value
+            End SyncLock
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The value under HKCU, else under HKLM; "" when neither has it.
+    ''' </summary>
+    Private Shared Function RegistryValueHKLM_and_HKCU(ByVal Key As String, ByVal ValueName As String, ByVal Force32Bit As Boolean) As String
+        Dim Reader As New Licensing.LoadCOM
+        Dim Value As String = Reader.RegValue(Microsoft.Win32.RegistryHive.CurrentUser, Key, ValueName)
+        If Value = "" Then Value = Reader.RegValue(Microsoft.Win32.RegistryHive.LocalMachine, Key, ValueName)
+        Return Value
+    End Function
+
+End Class
+End Namespace
