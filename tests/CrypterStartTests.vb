@@ -25,4 +25,29 @@ Public Class CrypterStartTests
         Assert.True(Settings.AddressbookStore)
     End Sub
 
+    <Fact>
+    Public Sub StartKeepsTheChosenSourcesDropsAMissingFolderAndSavesChanges()
+        Dim Settings = Global.My.MySettings.Default
+        Dim Always As String = Path.Combine(Certificates, "always")
+        Settings.MyStore = True
+        Settings.AddressbookStore = False
+        Settings.FolderStore = Path.Combine(Certificates, "gone")
+        Settings.AlwaysFolderStore = Always
+        Settings.Save()
+        OnUiThread(Sub()
+                       Using Window As New PKCS7Crypter.IxdaRen()
+                           Window.Show()
+                           Assert.True(Window.MyStore.Checked)
+                           Assert.False(Window.AddressbookStore.Checked)
+                           Assert.Equal("", Window.folder.Text)
+                           Assert.Equal(Always, Window.AlwaysFolder.Text)
+                           Window.AddressbookStore.Checked = True
+                       End Using
+                   End Sub)
+        Settings.Reload()
+        Assert.Equal("", Settings.FolderStore)
+        Assert.Equal(Always, Settings.AlwaysFolderStore)
+        Assert.True(Settings.AddressbookStore)
+    End Sub
+
 End Class

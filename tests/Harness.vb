@@ -13,21 +13,38 @@ Friend Module Harness
 
     Private Const FirstUseValue As String = "69087cc2-3689-4d5f-a7a0-c569010c2122"
 
+    Private ReadOnly UiWork As New Concurrent.BlockingCollection(Of Action)
+    Private ReadOnly UiThread As Thread = StartUiThread()
+
+    Private Function StartUiThread() As Thread
+        Dim Worker As New Thread(Sub()
+                                     For Each Work As Action In UiWork.GetConsumingEnumerable()
+                                         Work()
+                                     Next
+                                 End Sub) With {.IsBackground = True}
+        Worker.SetApartmentState(ApartmentState.STA)
+        Worker.Start()
+        Return Worker
+    End Function
+
     ''' <summary>
-    ''' Runs the action on a new STA thread and rethrows what it throws.
+    ''' Runs the action on the one STA thread that all windows of the tests share, as in a WinForms
+    ''' program, and rethrows what it throws.
     ''' </summary>
     Sub OnUiThread(ByVal Action As Action)
         Dim Failure As ExceptionDispatchInfo = Nothing
-        Dim Worker As New Thread(Sub()
-                                     Try
-                                         Action()
-                                     Catch ex As Exception
-                                         Failure = ExceptionDispatchInfo.Capture(ex)
-                                     End Try
-                                 End Sub)
-        Worker.SetApartmentState(ApartmentState.STA)
-        Worker.Start()
-        Worker.Join()
+        Using Done As New ManualResetEventSlim()
+            UiWork.Add(Sub()
+                           Try
+                               Action()
+                           Catch ex As Exception
+                               Failure = ExceptionDispatchInfo.Capture(ex)
+                           Finally
+                               Done.Set()
+                           End Try
+                       End Sub)
+            Done.Wait()
+        End Using
         If Failure IsNot Nothing Then Failure.Throw()
     End Sub
 
@@ -51,6 +68,68 @@ Friend Module Harness
             Action()
         End Using
         Return Titles
+    End Function
+
+    ''' <summary>
+    ''' Answers a file dialog with the given path; False for any other window.
+    ''' </summary>
+    Function ChooseFile(ByVal Dialog As Form, ByVal FilePath As String) As Boolean
+        Dim Controls As New List(Of Control)
+        Dim Pending As New Stack(Of Control)(Dialog.Controls.Cast(Of Control)())
+        While Pending.Count > 0
+            Dim Current As Control = Pending.Pop()
+            Controls.Add(Current)
+            For Each Child As Control In Current.Controls
+                Pending.Push(Child)
+            Next
+        End While
+        Dim NameBox = Controls.OfType(Of ComboBox)().FirstOrDefault(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown)
+        Dim Accept = Controls.OfType(Of Button)().FirstOrDefault(Function(Button) Button.Text = "Open" OrElse Button.Text = "Save")
+        If NameBox Is Nothing OrElse Accept Is Nothing Then Return False
+        NameBox.Text = FilePath
+        Accept.PerformClick()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Picks the certificates whose names contain Name in the certificate selection window.
+    ''' </summary>
+    Function ChooseCertificate(ByVal Dialog As Form, ByVal Name As String) As Boolean
+        Dim Found = Dialog.Controls.Find("Certificates", True)
+        If Found.Length = 0 Then Return False
+        Dim List = CType(Found(0), ListBox)
+        For Index As Integer = 0 To List.Items.Count - 1
+            List.SetSelected(Index, List.Items(Index).ToString().Contains(Name))
+        Next
+        CType(Dialog.AcceptButton, Button).PerformClick()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Lets the window work until the background operation has finished.
+    ''' </summary>
+    Sub WaitFor(ByVal Worker As ComponentModel.BackgroundWorker)
+        Dim Deadline As Date = Now.AddSeconds(30)
+        Do
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop While Worker.IsBusy AndAlso Now < Deadline
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The folder of the test certificates that tests/run.sh makes.
+    ''' </summary>
+    ReadOnly Property Certificates As String
+        Get
+            Return Path.Combine(Environment.GetEnvironmentVariable("HOME"), "certs")
+        End Get
+    End Property
+
+    Function NewFolder() As String
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Folder)
+        Return Folder
     End Function
 
     ''' <summary>

@@ -657,7 +657,7 @@ Module Crypto
                             ext_ = THEext_enum1_.Current
 
                             Dim IzExt_ As String = ext_.Oid.FriendlyName
-                            If ext_.Oid.FriendlyName = "Authority Key Identifier" Then
+                            If ext_.Oid.FriendlyName = "Authority Key Identifier" Or ext_.Oid.Value = "2.5.29.35" Then
                                 Err.Clear()
                                 Dim BA_KID() As Byte = ext_.RawData
                                 Err.Clear()
@@ -910,7 +910,6 @@ Module Crypto
                 End If
 
             End While
-            My_User_Store.Close()
             My_Addressbook_Store.Close()
 
 
@@ -926,7 +925,8 @@ Module Crypto
                 Return DecryptedData
             End If
 
-            MyEnvelopedCms.Decrypt()
+            MyEnvelopedCms.Decrypt(My_User_Store.Certificates)
+            My_User_Store.Close()
             If Err.Number <> 0 Then
                 If ErrS = "" Then
                     ErrS = Err.Description
@@ -1396,8 +1396,7 @@ Again101:
 
                         Dim NewCert2 As X509Certificate2 = Nothing
 
-                        NewCert2 = New X509Certificate2
-                        NewCert2.Import(AllCert)
+                        NewCert2 = New X509Certificate2(AllCert)
 
                         If NewCert2 Is Nothing = False Then
                             If ResCert2 Is Nothing = True Then
@@ -1460,8 +1459,7 @@ Again101:
 
                         Dim NewCert2 As X509Certificate2 = Nothing
 
-                        NewCert2 = New X509Certificate2
-                        NewCert2.Import(AllCert)
+                        NewCert2 = New X509Certificate2(AllCert)
 
                         If NewCert2 Is Nothing = False Then
                             If ResCert.Contains(NewCert2) = False Then

@@ -469,7 +469,6 @@ outExit:
                     End If
                 End If
             End While
-            storeMy.Close()
             storeAddress.Close()
             Err.Clear()
             If Err.Number <> 0 Then
@@ -478,7 +477,8 @@ outExit:
                 GC.Collect()
                 Return ret_err
             End If
-            emcms.Decrypt()
+            emcms.Decrypt(storeMy.Certificates)
+            storeMy.Close()
             If Err.Number <> 0 Then
                 If DecError = "" Then DecError = Err.Description
                 If DecError <> "" Then DecryptionError = DecError
@@ -731,8 +731,7 @@ RetIMP:
                 For Each f As String In AlwaysStoreFiles
                     If File.Exists(f) = True Then
                         Dim cert As X509Certificate2 = Nothing
-                        cert = New X509Certificate2
-                        cert.Import(f)
+                        cert = New X509Certificate2(f)
                         If cert Is Nothing = False Then
                             If ret Is Nothing Then ret = New X509Certificate2Collection
                             If ret.Contains(cert) = False Then ret.Add(cert)
@@ -783,7 +782,7 @@ RetIMP:
                             While rennv.MoveNext
                                 ExtensionNow = rennv.Current
                                 Dim OID_NAME As String = ExtensionNow.Oid.FriendlyName
-                                If ExtensionNow.Oid.FriendlyName = "Authority Key Identifier" Then
+                                If ExtensionNow.Oid.FriendlyName = "Authority Key Identifier" Or ExtensionNow.Oid.Value = "2.5.29.35" Then
                                     Err.Clear()
                                     Dim rd() As Byte = ExtensionNow.RawData
                                     Err.Clear()
@@ -808,7 +807,7 @@ RetIMP:
 
                         End If
                     Next
-
+                    CertCol = sum
                 End If
             End If
 
@@ -902,8 +901,7 @@ RetIMP:
                 For Each f As String In AlwaysStoreFiles
                     If File.Exists(f) = True Then
                         Dim cert As X509Certificate2 = Nothing
-                        cert = New X509Certificate2
-                        cert.Import(f)
+                        cert = New X509Certificate2(f)
                         If cert Is Nothing = False Then
                             If ret.Contains(cert) = False Then ret.Add(cert)
                         End If

@@ -145,7 +145,7 @@ Public Class IxdaRen
     ''' text and the progress report still run.
     ''' </summary>
     Private Sub DoCryptoWork(ActionFile As String)
-        ' On Error Resume Next
+        On Error Resume Next
         disableall()
         ListBox1.Items.Clear()
         Dim sfd As SaveFileDialog = Nothing
@@ -334,7 +334,7 @@ Public Class IxdaRen
                         ' C:\in\a.docx.p7m, and after the ".p7m" is stripped it becomes
                         ' C:\in\a.docx.
                         If DocumentName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 And Not DocumentName = "." And Not DocumentName = ".." Then
-                            startfile = Strings.Left(startfile, InStrRev(startfile, "\", -1, CompareMethod.Binary)) & DocumentName & ".p7m"
+                            startfile = Strings.Left(startfile, InStrRev(startfile, Path.DirectorySeparatorChar, -1, CompareMethod.Binary)) & DocumentName & ".p7m"
                         End If
                     End If
                 End If
