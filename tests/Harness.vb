@@ -49,7 +49,8 @@ Friend Module Harness
     End Sub
 
     ''' <summary>
-    ''' While the action runs, every modal window that opens is handed to Answer once; the texts of
+    ''' While the action runs, every modal window that opens is handed to Answer once, from the
+    ''' window's own message loop, so that the windows Answer opens are answered too; the titles of
     ''' the windows that were closed unanswered are returned.
     ''' </summary>
     Function AnsweringDialogs(ByVal Answer As Func(Of Form, Boolean), ByVal Action As Action) As List(Of String)
@@ -58,9 +59,13 @@ Friend Module Harness
         Using Ticker As New System.Windows.Forms.Timer With {.Interval = 100}
             AddHandler Ticker.Tick, Sub()
                                         For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                            If Open.Modal AndAlso Seen.Add(Open) AndAlso Not Answer(Open) Then
-                                                Titles.Add(Open.Text)
-                                                Open.Close()
+                                            If Open.Modal AndAlso Seen.Add(Open) Then
+                                                Dim Dialog As Form = Open
+                                                Dialog.BeginInvoke(New Action(Sub()
+                                                                                  If Answer(Dialog) Then Exit Sub
+                                                                                  Titles.Add(Dialog.Text)
+                                                                                  Dialog.Close()
+                                                                              End Sub))
                                             End If
                                         Next
                                     End Sub
@@ -71,9 +76,10 @@ Friend Module Harness
     End Function
 
     ''' <summary>
-    ''' Answers a file dialog with the given path; False for any other window.
+    ''' Answers a file dialog with the given path, a save dialog with SavePath where one is given
+    ''' ("" keeps the name the program proposes); False for any other window.
     ''' </summary>
-    Function ChooseFile(ByVal Dialog As Form, ByVal FilePath As String) As Boolean
+    Function ChooseFile(ByVal Dialog As Form, ByVal FilePath As String, Optional ByVal SavePath As String = Nothing) As Boolean
         Dim Controls As New List(Of Control)
         Dim Pending As New Stack(Of Control)(Dialog.Controls.Cast(Of Control)())
         While Pending.Count > 0
@@ -86,7 +92,11 @@ Friend Module Harness
         Dim NameBox = Controls.OfType(Of ComboBox)().FirstOrDefault(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown)
         Dim Accept = Controls.OfType(Of Button)().FirstOrDefault(Function(Button) Button.Text = "Open" OrElse Button.Text = "Save")
         If NameBox Is Nothing OrElse Accept Is Nothing Then Return False
-        NameBox.Text = FilePath
+        If Accept.Text = "Open" OrElse SavePath Is Nothing Then
+            NameBox.Text = FilePath
+        ElseIf SavePath <> "" Then
+            NameBox.Text = SavePath
+        End If
         Accept.PerformClick()
         Return True
     End Function
@@ -133,13 +143,78 @@ Friend Module Harness
     End Function
 
     ''' <summary>
+    ''' Starts the signer in an application domain of its own, as its users start it, with fresh
+    ''' statics and the given command line, and returns the titles of the windows it showed.
+    ''' </summary>
+    Function RunSigner(ByVal Arguments As String(), ByVal SavePath As String, ByVal CloseWindowAfterDialogs As Boolean) As String()
+        Dim Folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim Setup As New AppDomainSetup With {.ApplicationBase = Folder, .ConfigurationFile = Path.Combine(Folder, "TelteFen.exe.config")}
+        Dim Domain As AppDomain = AppDomain.CreateDomain("TelteFen", Nothing, Setup)
+        Try
+            Dim User = CType(Domain.CreateInstanceAndUnwrap(GetType(ProgramUser).Assembly.FullName, GetType(ProgramUser).FullName), ProgramUser)
+            User.Start(SavePath, CloseWindowAfterDialogs)
+            Domain.ExecuteAssemblyByName("TelteFen", Arguments)
+            Return User.Seen()
+        Finally
+            AppDomain.Unload(Domain)
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Records the first use DaysAgo days back for the user and the machine, where the licence
     ''' code keeps it.
     ''' </summary>
     Sub FirstUse(ByVal DaysAgo As Integer)
         Dim Day As Integer = DateDiff(DateInterval.Day, #11/15/2014#, Now) - DaysAgo
-        Registry.CurrentUser.CreateSubKey("Software").SetValue(FirstUseValue, Day)
-        Registry.LocalMachine.CreateSubKey("Software").SetValue(FirstUseValue, Day)
+        For Each Hive As RegistryKey In {Registry.CurrentUser, Registry.LocalMachine}
+            Using Software As RegistryKey = Hive.CreateSubKey("Software")
+                Software.SetValue(FirstUseValue, Day)
+                Software.Flush()
+            End Using
+        Next
     End Sub
 
 End Module
+
+''' <summary>
+''' Lives in the program's application domain and answers its windows as a user does: file dialogs
+''' with SavePath, every other dialog by closing it. It closes the main window after the dialogs
+''' where asked to, and after a minute in any case.
+''' </summary>
+Public Class ProgramUser
+    Inherits MarshalByRefObject
+
+    Private ReadOnly Titles As New List(Of String)
+
+    Public Sub Start(ByVal SavePath As String, ByVal CloseWindowAfterDialogs As Boolean)
+        Dim Deadline As Date = Now.AddMinutes(1)
+        Dim Worker As New Thread(Sub()
+                                     Dim Answered As New HashSet(Of Form)
+                                     Do
+                                         Thread.Sleep(100)
+                                         Dim Open As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+                                         For Each Dialog As Form In Open.Where(Function(Window) Window.Modal AndAlso Answered.Add(Window))
+                                             Dialog.BeginInvoke(New Action(Sub()
+                                                                          If ChooseFile(Dialog, SavePath) Then Exit Sub
+                                                                          SyncLock Titles
+                                                                              Titles.Add(Dialog.Text)
+                                                                          End SyncLock
+                                                                          Dialog.Close()
+                                                                      End Sub))
+                                         Next
+                                         If Open.Count > 0 AndAlso Not Open.Any(Function(Window) Window.Modal) AndAlso
+                                            ((CloseWindowAfterDialogs AndAlso Answered.Count > 0) OrElse Now > Deadline) Then
+                                             Open(0).BeginInvoke(New Action(AddressOf Application.Exit))
+                                         End If
+                                     Loop
+                                 End Sub) With {.IsBackground = True}
+        Worker.Start()
+    End Sub
+
+    Public Function Seen() As String()
+        SyncLock Titles
+            Return Titles.ToArray()
+        End SyncLock
+    End Function
+
+End Class

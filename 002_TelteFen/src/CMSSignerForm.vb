@@ -82,6 +82,7 @@ Err1:
         If URL = "" Then Exit Sub
         If InStr(LCase(URL), "http") > 0 Then
             Process.Start(URL)
+            If Err.Number <> 0 Then Process.Start("xdg-open", URL)
         End If
 Err1:
         Err.Clear()
@@ -204,19 +205,20 @@ Err2:
             If sfile <> "" And Err.Number = 0 Then
                 If File.Exists(sfile) And Err.Number = 0 Then
                     If (Strings.Right(LCase(sfile), 4) <> ".p7m") Then
-                        fname = Split(sfile, "\")(UBound(Split(sfile, "\")))
+                        fname = Split(sfile, Path.DirectorySeparatorChar)(UBound(Split(sfile, Path.DirectorySeparatorChar)))
                         ' The start folder is the path minus the file name, "C:\a\" in that
                         ' example. The trailing backslash is kept so names can be appended
                         ' directly later on.
                         My.Settings.Startfolder = Strings.Left(sfile, Len(sfile) - Len(fname))
                         If My.Settings.Startfolder <> "" Then
-                            If Strings.Right(My.Settings.Startfolder, 1) <> "\" Then
-                                My.Settings.Startfolder &= "\"
+                            If Strings.Right(My.Settings.Startfolder, 1) <> Path.DirectorySeparatorChar Then
+                                My.Settings.Startfolder &= Path.DirectorySeparatorChar
                             End If
                             My.Settings.Save()
                         End If
                         File2beSigned = sfile
                         Button1.Text = SignatureDestination
+                        Button1.Enabled = True
                         Exit Sub
 
                     End If
@@ -420,7 +422,7 @@ Err5:
                     End If
                     ' RadioButton2 selects a detached signature; UU selects UU encoding of the
                     ' output.
-                    sHash = Crypto.get_CMS_Signature(File2beSigned, Nothing, My.Settings.hash, RadioButton2.Checked, File2beSigned, "", UU.Checked)
+                    sHash = Crypto.CMS_Signature(File2beSigned, Nothing, My.Settings.hash, RadioButton2.Checked, File2beSigned, "", UU.Checked)
                     Application.DoEvents()
                     ' An existing target is deleted only after signing has produced its bytes.
                     If File.Exists(destf) Then
@@ -540,7 +542,7 @@ NoLicense:
         End If
         If CommandlineFile <> "" Then
             If File.Exists(CommandlineFile) Then
-                fname = Split(CommandlineFile, "\")(UBound(Split(CommandlineFile, "\")))
+                fname = Split(CommandlineFile, Path.DirectorySeparatorChar)(UBound(Split(CommandlineFile, Path.DirectorySeparatorChar)))
                 If (Strings.Right(LCase(CommandlineFile), 4) <> ".p7m") Then
                     Button1.Text = SignatureDestination
                 Else
