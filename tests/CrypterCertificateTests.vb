@@ -1,8 +1,9 @@
 Imports System.Security.Cryptography.X509Certificates
 
 ''' <summary>
-''' The recipient rules under the crypter's jobs. tests/run.sh puts alice (with her key) in My,
-''' carol (signing only) and dave (expiring tomorrow) in AddressBook, and bob in a folder.
+''' The recipient rules under the crypter's jobs. tests/run.sh puts alice (issued by the test CA,
+''' with her key) and an expired certificate in My, carol (signing only) and dave (expiring
+''' tomorrow) in AddressBook, and bob in a folder.
 ''' </summary>
 Public Class CrypterCertificateTests
 
@@ -26,8 +27,8 @@ Public Class CrypterCertificateTests
     <InlineData("certificate", "dave")>
     <InlineData("time", "alice")>
     Public Sub FiltersKeepOnlyTheMatchingCertificates(ByVal Filter As String, ByVal Expected As String)
-        Dim Alice As New X509Certificate2(Path.Combine(Certificates, "alice.cer"))
-        Dim KeyId As String = CType(Alice.Extensions("2.5.29.14"), X509SubjectKeyIdentifierExtension).SubjectKeyIdentifier
+        Dim Issuer As New X509Certificate2(Path.Combine(Certificates, "ca.pem"))
+        Dim KeyId As String = CType(Issuer.Extensions("2.5.29.14"), X509SubjectKeyIdentifierExtension).SubjectKeyIdentifier
         Try
             Select Case Filter
                 Case "issuer"

@@ -1,3 +1,5 @@
+Imports System.Security.Cryptography.X509Certificates
+
 Namespace GarleRio
 Partial Public Class SelravioCrypto
 
@@ -38,6 +40,16 @@ Partial Public Class SelravioCrypto
         Dim Value As String = Reader.RegValue(Microsoft.Win32.RegistryHive.CurrentUser, Key, ValueName)
         If Value = "" Then Value = Reader.RegValue(Microsoft.Win32.RegistryHive.LocalMachine, Key, ValueName)
         Return Value
+    End Function
+
+    ''' <summary>
+    ''' The certificates whose extended key usage names the usage; with ValidOnly, only those that
+    ''' verify.
+    ''' </summary>
+    Private Shared Function CertificatesForUsage(ByVal Certificates As X509Certificate2Collection, ByVal Usage As String, ByVal ValidOnly As Boolean) As X509Certificate2Collection
+        Return New X509Certificate2Collection(Certificates.Cast(Of X509Certificate2)().Where(
+            Function(Candidate) Candidate.Extensions.OfType(Of X509EnhancedKeyUsageExtension)().Any(Function(Extension) Extension.EnhancedKeyUsages(Usage) IsNot Nothing) AndAlso
+                                (Not ValidOnly OrElse Candidate.Verify())).ToArray())
     End Function
 
 End Class

@@ -152,6 +152,8 @@ Public Class SelravioCrypto
             If OIDstr <> "" Then
                 myOid = New Security.Cryptography.Oid(OIDstr)
                 myCertCollection = myStore.Certificates.Find(Security.Cryptography.X509Certificates.X509FindType.FindByApplicationPolicy, myOid.Value, ValidOnly)
+                ' Mono's FindByApplicationPolicy finds nothing, so the extended key usage is read instead.
+                If myCertCollection.Count = 0 Then myCertCollection = CertificatesForUsage(myStore.Certificates, myOid.Value, ValidOnly)
             Else
                 If ValidOnly = True Then
                     myCertCollection = myStore.Certificates.Find(Security.Cryptography.X509Certificates.X509FindType.FindByTimeValid, DateTime.Now, True)
@@ -1060,6 +1062,7 @@ Public Class SelravioCrypto
                                         Signer.DigestAlgorithm = New Oid("1.3.14.3.2.26")
                                     End If
                             End Select
+                            Err.Clear()
                             If MYSHAINUSE = True Then
                                 Signer = Nothing
                                 returnsig = Crypto.CMS_SelravioSignature(UniCodeData, SHAName, HashType, Detached, "")
