@@ -12,15 +12,13 @@ Namespace CapiCom
 <ProgId("CapiCom.Store")>
 Public Class Store
 
-    Private Location As StoreLocation
-
     Public ReadOnly Property Certificates As New List(Of Certificate)
 
     ''' <summary>
     ''' Location 1 is the machine's store, 2 the current user's.
     ''' </summary>
     Public Sub Open(ByVal StoreLocationValue As Integer, ByVal StoreName As String, ByVal OpenMode As Integer)
-        Location = If(StoreLocationValue = 1, StoreLocation.LocalMachine, StoreLocation.CurrentUser)
+        Dim Location As StoreLocation = If(StoreLocationValue = 1, StoreLocation.LocalMachine, StoreLocation.CurrentUser)
         Dim Source As New X509Store(StoreName, Location)
         Source.Open(OpenFlags.ReadOnly Or OpenFlags.OpenExistingOnly)
         For Each Found As X509Certificate2 In Source.Certificates
