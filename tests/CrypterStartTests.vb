@@ -50,4 +50,23 @@ Public Class CrypterStartTests
         Assert.True(Settings.AddressbookStore)
     End Sub
 
+    <Fact>
+    Public Sub CancelInOneFolderChoiceDoesNotTakeTheOtherFolder()
+        Dim Chosen As String = NewFolder()
+        OnUiThread(Sub()
+                       Using Window As New PKCS7Crypter.IxdaRen()
+                           Window.Show()
+                           Window.folder.Text = Chosen
+                           Window.AlwaysFolder.Text = ""
+                           ' One answering run for each button, as both show the same dialog window.
+                           AnsweringDialogs(Function(Dialog) False, AddressOf Window.FolderButton.PerformClick)
+                           AnsweringDialogs(Function(Dialog) False, AddressOf Window.AlwaysFolderButton.PerformClick)
+                           Assert.Equal({Chosen, ""}, {Window.folder.Text, Window.AlwaysFolder.Text})
+                           Window.folder.Text = ""
+                       End Using
+                   End Sub)
+        Global.My.MySettings.Default.Reload()
+        Assert.Equal("", Global.My.MySettings.Default.AlwaysFolderStore)
+    End Sub
+
 End Class

@@ -80,15 +80,7 @@ Friend Module Harness
     ''' ("" keeps the name the program proposes); False for any other window.
     ''' </summary>
     Function ChooseFile(ByVal Dialog As Form, ByVal FilePath As String, Optional ByVal SavePath As String = Nothing) As Boolean
-        Dim Controls As New List(Of Control)
-        Dim Pending As New Stack(Of Control)(Dialog.Controls.Cast(Of Control)())
-        While Pending.Count > 0
-            Dim Current As Control = Pending.Pop()
-            Controls.Add(Current)
-            For Each Child As Control In Current.Controls
-                Pending.Push(Child)
-            Next
-        End While
+        Dim Controls As List(Of Control) = AllControls(Dialog)
         Dim NameBox = Controls.OfType(Of ComboBox)().FirstOrDefault(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown)
         Dim Accept = Controls.OfType(Of Button)().FirstOrDefault(Function(Button) Button.Text = "Open" OrElse Button.Text = "Save")
         If NameBox Is Nothing OrElse Accept Is Nothing Then Return False
@@ -99,6 +91,29 @@ Friend Module Harness
         End If
         Accept.PerformClick()
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Presses Cancel in a save dialog; False for any other window.
+    ''' </summary>
+    Function CancelSave(ByVal Dialog As Form) As Boolean
+        Dim Buttons = AllControls(Dialog).OfType(Of Button)().ToList()
+        If Not Buttons.Any(Function(Button) Button.Text = "Save") Then Return False
+        Buttons.First(Function(Button) Button.Text = "Cancel").PerformClick()
+        Return True
+    End Function
+
+    Private Function AllControls(ByVal Dialog As Form) As List(Of Control)
+        Dim Controls As New List(Of Control)
+        Dim Pending As New Stack(Of Control)(Dialog.Controls.Cast(Of Control)())
+        While Pending.Count > 0
+            Dim Current As Control = Pending.Pop()
+            Controls.Add(Current)
+            For Each Child As Control In Current.Controls
+                Pending.Push(Child)
+            Next
+        End While
+        Return Controls
     End Function
 
     ''' <summary>
@@ -147,9 +162,7 @@ Friend Module Harness
     ''' statics and the given command line, and returns the titles of the windows it showed.
     ''' </summary>
     Function RunSigner(ByVal Arguments As String(), ByVal SavePath As String, ByVal CloseWindowAfterDialogs As Boolean) As String()
-        Dim Folder As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim Setup As New AppDomainSetup With {.ApplicationBase = Folder, .ConfigurationFile = Path.Combine(Folder, "TelteFen.exe.config")}
-        Dim Domain As AppDomain = AppDomain.CreateDomain("TelteFen", Nothing, Setup)
+        Dim Domain As AppDomain = ProgramDomain("TelteFen")
         Try
             Dim User = CType(Domain.CreateInstanceAndUnwrap(GetType(ProgramUser).Assembly.FullName, GetType(ProgramUser).FullName), ProgramUser)
             User.Start(SavePath, CloseWindowAfterDialogs)
@@ -158,6 +171,16 @@ Friend Module Harness
         Finally
             AppDomain.Unload(Domain)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' An application domain for the program, with its configuration and fresh statics, as at its
+    ''' start.
+    ''' </summary>
+    Function ProgramDomain(ByVal Program As String) As AppDomain
+        Dim Folder As String = Path.GetDirectoryName(GetType(ProgramUser).Assembly.Location)
+        Dim Setup As New AppDomainSetup With {.ApplicationBase = Folder, .ConfigurationFile = Path.Combine(Folder, Program & ".exe.config")}
+        Return AppDomain.CreateDomain(Program, Nothing, Setup)
     End Function
 
     ''' <summary>

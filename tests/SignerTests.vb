@@ -118,6 +118,44 @@ Public Class SignerTests
     End Sub
 
     ''' <summary>
+    ''' Signing memo.txt proposes memo.p7m; extracting or decrypting memo.txt.p7m proposes memo.txt.
+    ''' </summary>
+    <Theory>
+    <InlineData("sign")>
+    <InlineData("signed")>
+    <InlineData("encrypted")>
+    Public Sub CancelInTheSaveDialogLeavesTheExistingFileAsItWas(ByVal Kind As String)
+        FirstUse(0)
+        Dim Document As String = NewDocument("memo.txt", "new words")
+        Dim Chosen As String = Document & ".p7m"
+        Dim Existing As String = Document
+        Select Case Kind
+            Case "sign"
+                Chosen = Document
+                Existing = Path.ChangeExtension(Document, ".p7m")
+            Case "signed"
+                File.WriteAllBytes(Chosen, GarleRio.Crypto.CMS_Signature(Document, Nothing, 2, False, Document))
+            Case "encrypted"
+                Dim ForAlice As New X509Certificate2Collection(New X509Certificate2(Path.Combine(Certificates, "alice.cer")))
+                File.WriteAllBytes(Chosen, PKCS7Crypter.Crypto.EncryptFileWithCerts(Document, ForAlice))
+        End Select
+        File.WriteAllText(Existing, "old words")
+        Global.TelteFen.My.MySettings.Default.Startfolder = Path.GetDirectoryName(Document) & Path.DirectorySeparatorChar
+        OnUiThread(Sub()
+                       Using Window As New TelteFen.CMSSignerForm()
+                           Window.Show()
+                           Window.RadioButton1.Checked = True
+                           Assert.Empty(AnsweringDialogs(Function(Dialog) CancelSave(Dialog) OrElse ChooseFile(Dialog, Chosen),
+                                                         Sub()
+                                                             Window.Button1.PerformClick()
+                                                             If Kind = "sign" Then Window.Button1.PerformClick()
+                                                         End Sub))
+                       End Using
+                   End Sub)
+        Assert.Equal("old words", File.ReadAllText(Existing))
+    End Sub
+
+    ''' <summary>
     ''' A key pressed in the window, as the keyboard gives it to the form.
     ''' </summary>
     Private Shared Sub Press(ByVal Window As Form, ByVal Key As Keys)

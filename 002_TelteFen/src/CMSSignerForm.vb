@@ -258,15 +258,17 @@ Disaster:
                                 destsign.FileName = sfile
 Err3:
                                 Err.Clear()
-                                destsign.ShowDialog()
-                                Application.DoEvents()
-                                sfile = destsign.FileName
-                                ' The chosen file is deleted only when a .p7m of the same name
-                                ' sits next to it.
-                                If File.Exists(sfile & ".p7m") Then
-                                    File.Delete(sfile)
+                                ' Anything but OK writes nothing.
+                                If destsign.ShowDialog() = DialogResult.OK Then
+                                    Application.DoEvents()
+                                    sfile = destsign.FileName
+                                    ' The chosen file is deleted only when a .p7m of the same name
+                                    ' sits next to it.
+                                    If File.Exists(sfile & ".p7m") Then
+                                        File.Delete(sfile)
+                                    End If
+                                    File.WriteAllBytes(sfile, BReturn)
                                 End If
-                                File.WriteAllBytes(sfile, BReturn)
                             End If
 
                         End If
@@ -345,7 +347,8 @@ Err3:
                                 End If
 Err4:
                                 Err.Clear()
-                                destsign.ShowDialog()
+                                ' Anything but OK leaves no name, so nothing is written.
+                                If destsign.ShowDialog() <> DialogResult.OK Then destsign.FileName = ""
                                 Application.DoEvents()
                                 destf = destsign.FileName
                                 If destf <> "" Then
@@ -410,7 +413,8 @@ Err4:
                 End If
 Err5:
                 Err.Clear()
-                destsign.ShowDialog()
+                ' Anything but OK leaves no name, so nothing is signed or written.
+                If destsign.ShowDialog() <> DialogResult.OK Then destsign.FileName = ""
                 Application.DoEvents()
                 destf = destsign.FileName
                 If destf <> "" And Err.Number = 0 Then

@@ -706,7 +706,7 @@ EncrClearOut:
             Dim ret As New X509Certificate2Collection()
             If StoreMask = "sign" Then IsSignatureEnabledOnly = True
             If IsSignatureEnabledOnly = True Then StoreMask = "sign"
-            If AlwaysStoreFiles.Length > 1 Then
+            If AlwaysStoreFiles.Length > 0 And Trim(StorePath) = "" Then
                 If Right("00" & StoreMask, 2) = "00" Then
                     GoTo RetIMP
                 End If

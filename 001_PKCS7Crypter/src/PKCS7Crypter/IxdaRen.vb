@@ -164,7 +164,7 @@ Public Class IxdaRen
         startfile = ActionFile
 
         If Not Strings.Right(Strings.LCase(startfile), 4) = ".p7m" Then
-            If (Crypto.LicensedHighestCount < 1 And (PlainHelper.HasGemaltoDrive())) And (Not IsLicensed) Then
+            If (Crypto.LicensedHighestCount < 1 And (Not PlainHelper.HasGemaltoDrive())) And (Not IsLicensed) Then
                 MsgBox("To use this tool you need ANY licensed Selravio Application installed", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "No License")
                 Licensing.EasyLicensing.ShowLicenseDialog(Nothing, "")
                 ' Jumps to the shared tail so the status text and the progress report still run.
@@ -232,7 +232,7 @@ Public Class IxdaRen
         End If
 
 
-        If (Crypto.LicensedHighestCount < 1 And (PlainHelper.HasGemaltoDrive())) And (Not IsLicensed) Then
+        If (Crypto.LicensedHighestCount < 1 And (Not PlainHelper.HasGemaltoDrive())) And (Not IsLicensed) Then
             MsgBox("To use this tool you need ANY licensed Selravio Application installed", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal, "No License")
             Licensing.EasyLicensing.ShowLicenseDialog(Nothing, "")
             GoTo nomoreliccheck
@@ -328,12 +328,12 @@ Public Class IxdaRen
                         End If
 
 
-                        ' A recovered name is used only if it has no invalid file-name characters
+                        ' A recovered name is used only if it is not empty, has no invalid characters
                         ' and is not "." or "..". It replaces the file part and keeps the folder.
                         ' With C:\in\x.p7m and the name "a.docx", startfile becomes
                         ' C:\in\a.docx.p7m, and after the ".p7m" is stripped it becomes
                         ' C:\in\a.docx.
-                        If DocumentName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 And Not DocumentName = "." And Not DocumentName = ".." Then
+                        If Not DocumentName = "" And DocumentName.IndexOfAny(Path.GetInvalidFileNameChars()) < 0 And Not DocumentName = "." And Not DocumentName = ".." Then
                             startfile = Strings.Left(startfile, InStrRev(startfile, Path.DirectorySeparatorChar, -1, CompareMethod.Binary)) & DocumentName & ".p7m"
                         End If
                     End If
@@ -366,9 +366,8 @@ Public Class IxdaRen
 
                     sfd.FileName = startfile
                     Err.Clear()
-                    ' The dialog result is not checked; startfile takes whatever FileName holds
-                    ' afterwards.
-                    sfd.ShowDialog()
+                    ' Anything but OK writes nothing and goes to the shared tail.
+                    If sfd.ShowDialog() <> DialogResult.OK Then GoTo nomoreliccheck
                     Application.DoEvents()
                     startfile = sfd.FileName
                     If File.Exists(startfile & ".p7m") = True Then
@@ -533,7 +532,7 @@ nomoreliccheck:
         ' On Error Resume Next
         disableall()
         Me.FolderBrowserDialog1.Description = "Select Certificate Folder for Certificates added in the option list"
-        If Not Me.folder.Text = "" Then Me.FolderBrowserDialog1.SelectedPath = Me.folder.Text
+        Me.FolderBrowserDialog1.SelectedPath = Me.folder.Text
         Me.FolderBrowserDialog1.ShowNewFolderButton = False
         Me.FolderBrowserDialog1.ShowDialog()
         ' Cancelling leaves SelectedPath unchanged, so the earlier folder is kept. A path that
@@ -554,7 +553,7 @@ nomoreliccheck:
         ' On Error Resume Next
         disableall()
         Me.FolderBrowserDialog1.Description = "Select Certificate Folder for Certificates always to be used"
-        If Not Me.AlwaysFolder.Text = "" Then Me.FolderBrowserDialog1.SelectedPath = Me.AlwaysFolder.Text
+        Me.FolderBrowserDialog1.SelectedPath = Me.AlwaysFolder.Text
         Me.FolderBrowserDialog1.ShowNewFolderButton = False
         Me.FolderBrowserDialog1.ShowDialog()
         Me.AlwaysFolder.Text = Trim(Me.FolderBrowserDialog1.SelectedPath)
