@@ -8,12 +8,22 @@ dotnet build tests/Tests.vbproj -nologo -v q
 dotnet build examples/ComClient/ComClient.vbproj -nologo -v q
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 home=$(mktemp -d)
-export HOME="$home" MONO_REGISTRY_PATH="$home/machine-registry" MONO_IOMAP=all
+trap 'rm -rf "$home"' EXIT
+export HOME="$home" MONO_REGISTRY_PATH="$home/machine-registry" MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$home/eventlog"
 certs="$home/certs"
 mkdir -p "$certs/always" "$home/.config/.mono/certs/My"
 ln -s My "$home/.config/.mono/certs/MY"
+full_length_key() { # an RSA 2048 key whose private parts all have full length: Mono's store drops a shorter one
+  while :; do
+    openssl genrsa -out "$1" 2048 2>/dev/null
+    # In order: version, modulus, public exponent, private exponent (512 hex digits), the five 256-digit parts.
+    openssl rsa -in "$1" -traditional -outform DER 2>/dev/null | openssl asn1parse -inform DER |
+      awk -F: '/INTEGER/ { n++; if (n >= 4 && length($NF) < (n == 4 ? 512 : 256)) short = 1 } END { exit short }' && return
+  done
+}
 make_certificate() { # name, key usage, issuer (self or ca), days valid (or 2020: valid in 2020 only), extended key usage
-  openssl req -newkey rsa:2048 -nodes -keyout "$certs/$1.key" -out "$certs/$1.csr" -subj "/CN=$1/emailAddress=$1@example.org" 2>/dev/null
+  full_length_key "$certs/$1.key"
+  openssl req -new -key "$certs/$1.key" -out "$certs/$1.csr" -subj "/CN=$1/emailAddress=$1@example.org"
   printf 'keyUsage=%s\nextendedKeyUsage=%s\nsubjectKeyIdentifier=hash\nauthorityKeyIdentifier=keyid\n' "$2" "${5:-emailProtection}" > "$certs/$1.ext"
   if [ "$4" = 2020 ]; then
     openssl ca -batch -notext -config "$certs/ca.cnf" -startdate 20200101000000Z -enddate 20210101000000Z \
