@@ -19,10 +19,12 @@ Public Class selravio_csp
     Public Property forcetimestamp As Boolean
 
     ''' <summary>
-    ''' Posts Data to URL, with ContentType when one is given, and returns the reply's text.
+    ''' Posts Data to URL, with ContentType when one is given, and returns the reply's text, one
+    ''' character a byte, as makeTSA turns it back into bytes.
     ''' </summary>
     Public Function POSTURL(ByVal URL As String, ByVal Data As String, ByVal ContentType As String) As String
         Using Client As New WebClient()
+            Client.Encoding = Text.Encoding.GetEncoding(1252)
             If ContentType <> "" Then Client.Headers(HttpRequestHeader.ContentType) = ContentType
             Return Client.UploadString(URL, "POST", Data)
         End Using

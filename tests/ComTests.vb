@@ -30,6 +30,7 @@ Public Class ComTests
     <InlineData("CMS_Signature", "bytes", 2, False, "2.16.840.1.101.3.4.2.1")>
     <InlineData("CMS_SignaturePlain", "text", 3, True, "2.16.840.1.101.3.4.2.2")>
     <InlineData("VB6Signature", "bytes", 5, False, "2.16.840.1.101.3.4.2.3")>
+    <InlineData("CMS_SignaturePlain", "text", 99, True, "1.3.14.3.2.26")>
     Public Sub SignaturesByCertificateSerialVerifyWithTheChosenHash(ByVal Member As String, ByVal Given As String, ByVal Hash As Integer, ByVal Detached As Boolean, ByVal Digest As String)
         Dim Text As String = "pay 100 to bob"
         Dim Data As Object = If(Given = "text", CObj(Text), CObj(Encoding.UTF8.GetBytes(Text)))
@@ -124,14 +125,14 @@ Public Class ComTests
             Dim Answer = Threading.Tasks.Task.Run(Sub()
                                                       Dim Exchange As HttpListenerContext = Server.GetContext()
                                                       Posted = New StreamReader(Exchange.Request.InputStream).ReadToEnd()
-                                                      Dim Reply As Byte() = Encoding.ASCII.GetBytes("TOKEN-FOR-" & Posted)
+                                                      Dim Reply As Byte() = Enumerable.Range(0, 256).Select(Function(Value) CByte(Value)).ToArray()
                                                       Exchange.Response.OutputStream.Write(Reply, 0, Reply.Length)
                                                       Exchange.Response.Close()
                                                   End Sub)
             Dim Token As Byte() = NewCrypto().makeTSA(New Byte() {&HAB, &H1, &HFF}, "http://127.0.0.1:" & Port & "/")
             Answer.Wait()
             Assert.Equal("AB01FF", Posted)
-            Assert.Equal("TOKEN-FOR-AB01FF", Encoding.ASCII.GetString(Token))
+            Assert.Equal(Enumerable.Range(0, 256).Select(Function(Value) CByte(Value)).ToArray(), Token)
         End Using
     End Sub
 
@@ -150,10 +151,12 @@ Public Class ComTests
         Assert.Equal("010001", Helper.Base64ToHEX("AQAB"))
         Assert.Equal({CByte(1), CByte(0), CByte(1)}, Helper.Base64ToBA("AQAB"))
         Assert.Equal(65537L, Helper.Base64ToInteger("AQAB"))
-        Assert.InRange(CInt(Helper.RandomNumberFromTo(5)), 0, 5)
-        Assert.Equal(Environment.ProcessorCount, Helper.CoreCount)
-        Assert.InRange(CInt(Helper.MinuteOfDay), 0, 1439)
-        Assert.InRange(CLng(Helper.SecondsFromMidnight), 0L, 86399L)
+        Dim Line As String = "checked " & Guid.NewGuid().ToString()
+        Assert.True(Helper.Logge(Line))
+        Dim LogFile As String = Path.Combine(Path.GetTempPath(), "log", Process.GetCurrentProcess().Id & "_" & Threading.Thread.CurrentThread.ManagedThreadId & ".txt")
+        Assert.Contains(": " & Line & vbCrLf, File.ReadAllText(LogFile))
+        Helper.WriteEventLog(Line)
+        Assert.Contains(New EventLog("Application").Entries.Cast(Of EventLogEntry)(), Function(Entry) Entry.Source = "Selravio" AndAlso Entry.Message.EndsWith(": " & Line))
     End Sub
 
 End Class

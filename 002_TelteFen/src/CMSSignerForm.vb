@@ -419,7 +419,7 @@ Err5:
                 destf = destsign.FileName
                 If destf <> "" And Err.Number = 0 Then
                     ' A stored hash value outside 1..5 is reset to 2 and saved before it reaches
-                    ' get_CMS_Signature.
+                    ' CMS_Signature.
                     If My.Settings.hash < 1 Or My.Settings.hash > 5 Then
                         My.Settings.hash = 2
                         My.Settings.Save()

@@ -224,7 +224,8 @@ Namespace GarleRio
             Logge = True
             Dim Target As String = ""
             ' A LogPath with neither "\" nor ":" is used as a file name suffix. Any other LogPath
-            ' has no effect, because the folder is set to c:\log next.
+            ' has no effect, because the folder is set to c:\log next (off Windows, to the log
+            ' folder in the temporary folder).
             If LogPath <> "" Then
                 If InStr(LogPath, "\") = 0 Then
                     ' LogPath is only a filename?
@@ -235,19 +236,20 @@ Namespace GarleRio
                 End If
             End If
             LogPath = "c:\log"
+            If Path.DirectorySeparatorChar <> "\"c Then LogPath = Path.Combine(Path.GetTempPath(), "log")
 
             If LogPath <> "" And Trim(was) <> "" Then
                 ' All include seconds since midnight.
                 was = SecondsFromMidnight & ": " & was
-                If Right(LogPath, 1) <> "\" Then
-                    LogPath = LogPath + "\"
+                If Right(LogPath, 1) <> Path.DirectorySeparatorChar Then
+                    LogPath = LogPath + Path.DirectorySeparatorChar
                 End If
                 If Directory.Exists(LogPath) = False Then
                     Directory.CreateDirectory(LogPath)
                 End If
                 If Directory.Exists(LogPath) Then
-                    If Right(LogPath, 1) <> "\" Then
-                        LogPath = LogPath + "\"
+                    If Right(LogPath, 1) <> Path.DirectorySeparatorChar Then
+                        LogPath = LogPath + Path.DirectorySeparatorChar
                     End If
                     If Trim(LogString) = "" Then
                         ' For process 4200 and thread 7 this gives c:\log\4200_7.txt. With LogPath

@@ -229,7 +229,7 @@ Public Class SelravioCrypto
 
     End Sub
     ''' <summary>
-    ''' Hashes the text as converted by TextStringToByteArray. HashType follows HashTypes; any other
+    ''' Hashes the text as converted by Crypto.Str2ByteArray. HashType follows HashTypes; any other
     ''' value, including 99, gives SHA-1.
     ''' </summary>
     ReadOnly Property Hash(ByVal String2Hash As String, Optional ByVal HashType As Integer = HashTypes.SHA1) As Byte()
@@ -861,7 +861,7 @@ Public Class SelravioCrypto
     End Property
     ''' <summary>
     ''' Posts the hash as a hex string to URL through the COM object and returns the response
-    ''' converted by StrToByteArray. Returns an empty array when the object cannot be created or
+    ''' converted by Crypto.Str2ByteArray. Returns an empty array when the object cannot be created or
     ''' reports info 0.
     ''' </summary>
     Function makeTSA(ByVal Hash As Byte(), Optional ByVal URL As String = "http://SelravioTimestamper") As Byte() Implements iSelravioCrytpto.makeTSA
@@ -994,6 +994,8 @@ Public Class SelravioCrypto
                             HashType = 1
                         End If
                     End If
+                    ' A missing CSP key must not stop the signing below.
+                    Err.Clear()
                     ' For any HashType above 1, a key container whose name contains "selravio_" is
                     ' signed through Crypto.CMS_SelravioSignature instead of SignedCms.
                     If HashType > 1 Then

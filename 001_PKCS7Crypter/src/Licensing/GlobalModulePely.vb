@@ -181,15 +181,16 @@ Public Class PlainHelperThreadSafe
         End If
 
         LogPath = "c:\log"
+        If Path.DirectorySeparatorChar <> "\"c Then LogPath = Path.Combine(Path.GetTempPath(), "log")
 
         If Not LogPath = "" And Not Trim(was) = "" Then
             ' Prefix is seconds since midnight, e.g. "3600: text" at 01:00.
             was = SecondsFromMidnight & ": " & was
 
-            If Not Right(LogPath, 1) = "\" Then LogPath = LogPath & "\"
+            If Not Right(LogPath, 1) = Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
             If Not Directory.Exists(LogPath) Then Directory.CreateDirectory(LogPath)
             If Directory.Exists(LogPath) Then
-                If Not Right(LogPath, 1) = "\" Then LogPath = LogPath & "\"
+                If Not Right(LogPath, 1) = Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
 
                 If Trim(LogFile) = "" Then
                     ' One file per process and thread, e.g. c:\log\4321_12.txt or

@@ -140,21 +140,23 @@ Public Class PlainHelperThreadSafe
 			End If
 		End If
 
-		' Any folder passed in is replaced here, so every log goes under c:\log.
+		' Any folder passed in is replaced here, so every log goes under c:\log (off Windows, under
+		' the log folder in the temporary folder).
 		LogPath = "c:\log"
+		If System.IO.Path.DirectorySeparatorChar <> "\"c Then LogPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "log")
 
 		If LogPath <> "" And Trim(was) <> "" Then
 			' Each line starts with seconds since midnight and gets a CRLF if it lacks one.
 			was = CStr(SecondsFromMidnight) & ": " & was
-			If Right(LogPath, 1) <> "\" Then
-				LogPath = LogPath & "\"
+			If Right(LogPath, 1) <> System.IO.Path.DirectorySeparatorChar Then
+				LogPath = LogPath & System.IO.Path.DirectorySeparatorChar
 			End If
 			If System.IO.Directory.Exists(LogPath) = False Then
 				Call System.IO.Directory.CreateDirectory(LogPath)
 			End If
 			If System.IO.Directory.Exists(LogPath) Then
-				If Right(LogPath, 1) <> "\" Then
-					LogPath = LogPath & "\"
+				If Right(LogPath, 1) <> System.IO.Path.DirectorySeparatorChar Then
+					LogPath = LogPath & System.IO.Path.DirectorySeparatorChar
 				End If
 				If Trim(ThreadID) = "" Then
 					LogFileName = LogPath & CStr(Process.GetCurrentProcess.Id) & "_" & CStr(Thread.CurrentThread.ManagedThreadId) & ".txt"
