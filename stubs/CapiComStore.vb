@@ -93,7 +93,8 @@ Public Class PrivateKey
     Friend Sub New(ByVal Owner As X509Certificate2, ByVal MachineKey As Boolean)
         IsMachineKeyset = MachineKey
         ContainerName = Owner.Thumbprint
-        Dim Where As New CspParameters(ProviderType, Nothing, ContainerName) With {.KeyNumber = KeySpec}
+        Dim Where As New CspParameters(ProviderType, Nothing, ContainerName)
+        Where.KeyNumber = KeySpec
         If MachineKey Then Where.Flags = CspProviderFlags.UseMachineKeyStore
         Dim Container As New RSACryptoServiceProvider(Where)
         Container.ImportParameters(CType(Owner.PrivateKey, RSA).ExportParameters(True))

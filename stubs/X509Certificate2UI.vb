@@ -9,14 +9,31 @@ Friend NotInheritable Class X509Certificate2UI
     Public Shared Function SelectFromCollection(ByVal Certificates As X509Certificate2Collection, ByVal Title As String,
                                                 ByVal Message As String, ByVal SelectionFlag As X509SelectionFlag) As X509Certificate2Collection
         Dim Chosen As New X509Certificate2Collection
-        Using Dialog As New Form With {.Text = Title, .ClientSize = New Size(560, 300), .StartPosition = FormStartPosition.CenterScreen,
-                                       .MinimizeBox = False, .MaximizeBox = False}
-            Dim Prompt As New Label With {.Text = Message, .Dock = DockStyle.Top, .Height = 36}
-            Dim List As New ListBox With {.Name = "Certificates", .Dock = DockStyle.Fill, .IntegralHeight = False,
-                                          .SelectionMode = If(SelectionFlag = X509SelectionFlag.MultiSelection, SelectionMode.MultiExtended, SelectionMode.One)}
-            Dim Buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 36, .FlowDirection = FlowDirection.RightToLeft}
-            Dim CancelButton As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
-            Dim OKButton As New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+        Using Dialog As New Form
+            Dialog.Text = Title
+            Dialog.ClientSize = New Size(560, 300)
+            Dialog.StartPosition = FormStartPosition.CenterScreen
+            Dialog.MinimizeBox = False
+            Dialog.MaximizeBox = False
+            Dim Prompt As New Label
+            Prompt.Text = Message
+            Prompt.Dock = DockStyle.Top
+            Prompt.Height = 36
+            Dim List As New ListBox
+            List.Name = "Certificates"
+            List.Dock = DockStyle.Fill
+            List.IntegralHeight = False
+            List.SelectionMode = If(SelectionFlag = X509SelectionFlag.MultiSelection, SelectionMode.MultiExtended, SelectionMode.One)
+            Dim Buttons As New FlowLayoutPanel
+            Buttons.Dock = DockStyle.Bottom
+            Buttons.Height = 36
+            Buttons.FlowDirection = FlowDirection.RightToLeft
+            Dim CancelButton As New Button
+            CancelButton.Text = "Cancel"
+            CancelButton.DialogResult = DialogResult.Cancel
+            Dim OKButton As New Button
+            OKButton.Text = "OK"
+            OKButton.DialogResult = DialogResult.OK
             Buttons.Controls.AddRange(New Control() {CancelButton, OKButton})
             For Each Certificate As X509Certificate2 In Certificates
                 List.Items.Add(Certificate.GetNameInfo(X509NameType.SimpleName, False) & "   (" & Certificate.Issuer & ", " &

@@ -39,8 +39,10 @@ Public Class Form1
         Dim KeyMaker As New RsaKeyPairGenerator()
         KeyMaker.Init(New KeyGenerationParameters(Random, 2048))
         Dim Keys As AsymmetricCipherKeyPair = KeyMaker.GenerateKeyPair()
-        Dim NameParts As New List(Of DerObjectIdentifier) From {X509Name.CN}
-        Dim NameValues As New List(Of String) From {Holder}
+        Dim NameParts As New List(Of DerObjectIdentifier)
+        NameParts.Add(X509Name.CN)
+        Dim NameValues As New List(Of String)
+        NameValues.Add(Holder)
         If MailAddress <> "" Then
             NameParts.Add(X509Name.EmailAddress)
             NameValues.Add(MailAddress)
@@ -62,7 +64,9 @@ Public Class Form1
         Dim Issued As Org.BouncyCastle.X509.X509Certificate = Maker.Generate(New Asn1SignatureFactory("SHA256WITHRSA", Keys.Private, Random))
 
         Dim Container As String = BitConverter.ToString(SHA256.Create().ComputeHash(Issued.GetTbsCertificate())).Replace("-", "")
-        Dim Key As New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = Container})
+        Dim KeyPlace As New CspParameters
+        KeyPlace.KeyContainerName = Container
+        Dim Key As New RSACryptoServiceProvider(KeyPlace)
         Key.ImportParameters(DotNetUtilities.ToRSAParameters(CType(Keys.Private, RsaPrivateCrtKeyParameters)))
         Key.PersistKeyInCsp = True
         Dim Certificate As New X509Certificate2(Issued.GetEncoded())

@@ -47,9 +47,18 @@ Partial Public Class SelravioCrypto
     ''' verify.
     ''' </summary>
     Private Shared Function CertificatesForUsage(ByVal Certificates As X509Certificate2Collection, ByVal Usage As String, ByVal ValidOnly As Boolean) As X509Certificate2Collection
-        Return New X509Certificate2Collection(Certificates.Cast(Of X509Certificate2)().Where(
-            Function(Candidate) Candidate.Extensions.OfType(Of X509EnhancedKeyUsageExtension)().Any(Function(Extension) Extension.EnhancedKeyUsages(Usage) IsNot Nothing) AndAlso
-                                (Not ValidOnly OrElse Candidate.Verify())).ToArray())
+        Dim Found As New X509Certificate2Collection
+        For Each Candidate As X509Certificate2 In Certificates
+            For Each Extension As X509Extension In Candidate.Extensions
+                If TypeOf Extension Is X509EnhancedKeyUsageExtension Then
+                    If CType(Extension, X509EnhancedKeyUsageExtension).EnhancedKeyUsages(Usage) IsNot Nothing Then
+                        If Not ValidOnly OrElse Candidate.Verify() Then Found.Add(Candidate)
+                        Exit For
+                    End If
+                End If
+            Next
+        Next
+        Return Found
     End Function
 
 End Class

@@ -23,13 +23,30 @@ Module EasyLicensing
     ''' </summary>
     Public Function ShowLicenseDialog(ByVal Owner As IWin32Window, ByVal Key As String) As String
         Dim Entered As String = ""
-        Using Dialog As New Form With {.Text = "License", .FormBorderStyle = FormBorderStyle.FixedDialog,
-                                       .MaximizeBox = False, .MinimizeBox = False, .ClientSize = New Size(420, 110),
-                                       .StartPosition = FormStartPosition.CenterParent}
-            Dim KeyLabel As New Label With {.Text = "License key:", .Location = New Point(12, 15), .AutoSize = True}
-            Dim KeyBox As New TextBox With {.Name = "KeyBox", .Text = Key, .Location = New Point(12, 35), .Width = 396}
-            Dim OKButton As New Button With {.Text = "OK", .DialogResult = DialogResult.OK, .Location = New Point(252, 72)}
-            Dim CancelButton As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Location = New Point(333, 72)}
+        Using Dialog As New Form
+            Dialog.Text = "License"
+            Dialog.FormBorderStyle = FormBorderStyle.FixedDialog
+            Dialog.MaximizeBox = False
+            Dialog.MinimizeBox = False
+            Dialog.ClientSize = New Size(420, 110)
+            Dialog.StartPosition = FormStartPosition.CenterParent
+            Dim KeyLabel As New Label
+            KeyLabel.Text = "License key:"
+            KeyLabel.Location = New Point(12, 15)
+            KeyLabel.AutoSize = True
+            Dim KeyBox As New TextBox
+            KeyBox.Name = "KeyBox"
+            KeyBox.Text = Key
+            KeyBox.Location = New Point(12, 35)
+            KeyBox.Width = 396
+            Dim OKButton As New Button
+            OKButton.Text = "OK"
+            OKButton.DialogResult = DialogResult.OK
+            OKButton.Location = New Point(252, 72)
+            Dim CancelButton As New Button
+            CancelButton.Text = "Cancel"
+            CancelButton.DialogResult = DialogResult.Cancel
+            CancelButton.Location = New Point(333, 72)
             Dialog.Controls.AddRange(New Control() {KeyLabel, KeyBox, OKButton, CancelButton})
             Dialog.AcceptButton = OKButton
             Dialog.CancelButton = CancelButton

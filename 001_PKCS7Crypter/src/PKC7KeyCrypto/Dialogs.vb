@@ -5,11 +5,21 @@ Namespace PKC7KeyCrypto
 Module Dialogs
 
     Public Function GetOpenFileDialog(ByVal Title As String, ByVal Multiselect As Boolean, ByVal Filter As String) As OpenFileDialog
-        Return New OpenFileDialog With {.Title = Title, .Multiselect = Multiselect, .Filter = Filter, .CheckFileExists = True}
+        Dim Dialog As New OpenFileDialog
+        Dialog.Title = Title
+        Dialog.Multiselect = Multiselect
+        Dialog.Filter = Filter
+        Dialog.CheckFileExists = True
+        Return Dialog
     End Function
 
     Public Function GetSaveFileDialog(ByVal Title As String, ByVal Filter As String, ByVal DefaultExt As String) As SaveFileDialog
-        Return New SaveFileDialog With {.Title = Title, .Filter = Filter, .DefaultExt = DefaultExt, .AddExtension = DefaultExt <> ""}
+        Dim Dialog As New SaveFileDialog
+        Dialog.Title = Title
+        Dialog.Filter = Filter
+        Dialog.DefaultExt = DefaultExt
+        Dialog.AddExtension = DefaultExt <> ""
+        Return Dialog
     End Function
 
 End Module
