@@ -122,17 +122,17 @@ Public Class ComTests
             Server.Prefixes.Add("http://127.0.0.1:" & Port & "/")
             Server.Start()
             Dim Posted As String = Nothing
+            Dim AllBytes As Byte() = Enumerable.Range(0, 256).Select(Function(Value) CByte(Value)).ToArray()
             Dim Answer = Threading.Tasks.Task.Run(Sub()
                                                       Dim Exchange As HttpListenerContext = Server.GetContext()
                                                       Posted = New StreamReader(Exchange.Request.InputStream).ReadToEnd()
-                                                      Dim Reply As Byte() = Enumerable.Range(0, 256).Select(Function(Value) CByte(Value)).ToArray()
-                                                      Exchange.Response.OutputStream.Write(Reply, 0, Reply.Length)
+                                                      Exchange.Response.OutputStream.Write(AllBytes, 0, AllBytes.Length)
                                                       Exchange.Response.Close()
                                                   End Sub)
             Dim Token As Byte() = NewCrypto().makeTSA(New Byte() {&HAB, &H1, &HFF}, "http://127.0.0.1:" & Port & "/")
             Answer.Wait()
             Assert.Equal("AB01FF", Posted)
-            Assert.Equal(Enumerable.Range(0, 256).Select(Function(Value) CByte(Value)).ToArray(), Token)
+            Assert.Equal(AllBytes, Token)
         End Using
     End Sub
 

@@ -105,10 +105,6 @@ Public Class CrypterWindowTests
 
     End Class
 
-    Private Shared Function ForAlice() As X509Certificate2Collection
-        Return New X509Certificate2Collection(New X509Certificate2(Path.Combine(Certificates, "alice.cer")))
-    End Function
-
     <Fact>
     Public Sub DecryptWritesTheOriginalBesideTheP7m()
         Dim Folder As String = NewFolder()

@@ -151,6 +151,13 @@ Friend Module Harness
         End Get
     End Property
 
+    ''' <summary>
+    ''' alice's certificate alone, as recipient of an encryption.
+    ''' </summary>
+    Function ForAlice() As Security.Cryptography.X509Certificates.X509Certificate2Collection
+        Return New Security.Cryptography.X509Certificates.X509Certificate2Collection(New Security.Cryptography.X509Certificates.X509Certificate2(Path.Combine(Certificates, "alice.cer")))
+    End Function
+
     Function NewFolder() As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Folder)

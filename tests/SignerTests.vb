@@ -136,8 +136,7 @@ Public Class SignerTests
             Case "signed"
                 File.WriteAllBytes(Chosen, GarleRio.Crypto.CMS_Signature(Document, Nothing, 2, False, Document))
             Case "encrypted"
-                Dim ForAlice As New X509Certificate2Collection(New X509Certificate2(Path.Combine(Certificates, "alice.cer")))
-                File.WriteAllBytes(Chosen, PKCS7Crypter.Crypto.EncryptFileWithCerts(Document, ForAlice))
+                File.WriteAllBytes(Chosen, PKCS7Crypter.Crypto.EncryptFileWithCerts(Document, ForAlice()))
         End Select
         File.WriteAllText(Existing, "old words")
         Global.TelteFen.My.MySettings.Default.Startfolder = Path.GetDirectoryName(Document) & Path.DirectorySeparatorChar
@@ -166,8 +165,7 @@ Public Class SignerTests
     <Fact>
     Public Sub CtrlOOpensAnEncryptedP7mAndDecryptsItBesideIt()
         Dim Document As String = NewDocument("salary.txt", "a secret sum")
-        Dim ForAlice As New X509Certificate2Collection(New X509Certificate2(Path.Combine(Certificates, "alice.cer")))
-        File.WriteAllBytes(Document & ".p7m", PKCS7Crypter.Crypto.EncryptFileWithCerts(Document, ForAlice))
+        File.WriteAllBytes(Document & ".p7m", PKCS7Crypter.Crypto.EncryptFileWithCerts(Document, ForAlice()))
         File.Delete(Document)
         OnUiThread(Sub()
                        Using Window As New TelteFen.CMSSignerForm()
