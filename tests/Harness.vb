@@ -166,12 +166,14 @@ Friend Module Harness
 
     ''' <summary>
     ''' Starts the signer in an application domain of its own, as its users start it, with fresh
-    ''' statics and the given command line, and returns the titles of the windows it showed.
+    ''' statics, the given command line and "Create UUEncoded" saved as given, and returns the titles
+    ''' of the windows it showed.
     ''' </summary>
-    Function RunSigner(ByVal Arguments As String(), ByVal SavePath As String, ByVal CloseWindowAfterDialogs As Boolean) As String()
+    Function RunSigner(ByVal Arguments As String(), ByVal SavePath As String, ByVal CloseWindowAfterDialogs As Boolean, Optional ByVal UUEncoded As Boolean = False) As String()
         Dim Domain As AppDomain = ProgramDomain("TelteFen")
         Try
             Dim User = CType(Domain.CreateInstanceAndUnwrap(GetType(ProgramUser).Assembly.FullName, GetType(ProgramUser).FullName), ProgramUser)
+            User.SaveUU(UUEncoded)
             User.Start(SavePath, CloseWindowAfterDialogs)
             Domain.ExecuteAssemblyByName("TelteFen", Arguments)
             Return User.Seen()
@@ -239,6 +241,11 @@ Public Class ProgramUser
                                      Loop
                                  End Sub) With {.IsBackground = True}
         Worker.Start()
+    End Sub
+
+    Public Sub SaveUU(ByVal UUEncoded As Boolean)
+        Global.TelteFen.My.MySettings.Default.UU = UUEncoded
+        Global.TelteFen.My.MySettings.Default.Save()
     End Sub
 
     Public Function Seen() As String()

@@ -74,6 +74,22 @@ Public Class SignerTests
         Assert.True(OpenSslVerifies(Signature, Document, False))
     End Sub
 
+    <Fact>
+    Public Sub SigningToAPlaceThatCannotBeWrittenSaysSo()
+        FirstUse(0)
+        Dim Document As String = NewDocument("offer.txt", "an offer")
+        OnUiThread(Sub()
+                       Using Window As New TelteFen.CMSSignerForm()
+                           Window.Show()
+                           Assert.Equal({"Error"}, AnsweringDialogs(Function(Dialog) ChooseFile(Dialog, Document, "/proc/offer.p7m"),
+                                                                    Sub()
+                                                                        Window.Button1.PerformClick()
+                                                                        Window.Button1.PerformClick()
+                                                                    End Sub))
+                       End Using
+                   End Sub)
+    End Sub
+
     <Theory>
     <InlineData(1, False, False)>
     <InlineData(2, True, False)>
@@ -115,6 +131,30 @@ Public Class SignerTests
                        End Using
                    End Sub)
         Assert.Equal("what was said", File.ReadAllText(Document))
+    End Sub
+
+    ''' <summary>
+    ''' A dropped .p7m is opened at once; the next click asks for a file again.
+    ''' </summary>
+    <Fact>
+    Public Sub ADroppedFileIsOpenedAndALaterClickAsksForAFile()
+        FirstUse(0)
+        Dim Document As String = NewDocument("minutes.txt", "what was said")
+        Dim Signed As String = Document & ".p7m"
+        File.WriteAllBytes(Signed, GarleRio.Crypto.CMS_Signature(Document, Nothing, 2, False, Document))
+        File.Delete(Document)
+        Dim Other As String = NewDocument("agenda.txt", "what to say")
+        OnUiThread(Sub()
+                       Using Window As New TelteFen.CMSSignerForm()
+                           Window.Show()
+                           Assert.Equal({"OK"}, AnsweringDialogs(Function(Dialog) ChooseFile(Dialog, Other, Path.Combine(NewFolder(), "minutes.txt")),
+                                                                 Sub()
+                                                                     Window.HandleDroppedFiles(Signed)
+                                                                     Window.Button1.PerformClick()
+                                                                 End Sub))
+                           Assert.StartsWith("Sign and Save", Window.Button1.Text)
+                       End Using
+                   End Sub)
     End Sub
 
     ''' <summary>
@@ -177,9 +217,10 @@ Public Class SignerTests
     End Sub
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub AFileOnTheCommandLineIsSignedOrExtractedAndTheProgramExits(ByVal AlreadySigned As Boolean)
+    <InlineData(False, False)>
+    <InlineData(False, True)>
+    <InlineData(True, False)>
+    Public Sub AFileOnTheCommandLineIsSignedOrExtractedAndTheProgramExits(ByVal AlreadySigned As Boolean, ByVal UUEncoded As Boolean)
         FirstUse(0)
         Dim Document As String = NewDocument("order.txt", "ten boxes")
         Dim Argument As String = Document
@@ -189,11 +230,11 @@ Public Class SignerTests
             File.Delete(Document)
         End If
         Dim Result As String = Path.Combine(Path.GetDirectoryName(Document), If(AlreadySigned, "order.txt", "order.p7m"))
-        Assert.Equal({"OK"}, RunSigner({Argument}, Result, False))
+        Assert.Equal({"OK"}, RunSigner({Argument}, Result, False, UUEncoded))
         If AlreadySigned Then
             Assert.Equal("ten boxes", File.ReadAllText(Result))
         Else
-            Assert.True(OpenSslVerifies(Result, Nothing, False))
+            Assert.True(OpenSslVerifies(Result, Nothing, UUEncoded))
         End If
     End Sub
 

@@ -134,14 +134,16 @@ Err1:
             HandleDroppedFilesLock = True
             If Len(file) > 0 Then
                 If IO.File.Exists(file) Then
-                    ' Button1_Click reads DragFileName to tell that a file came from a drop. It is
-                    ' cleared afterwards so a later plain click shows the open dialog again.
+                    ' Button1_Click reads DragFileName to tell that a file came from a drop. It and
+                    ' CommandlineFile are cleared afterwards so a later plain click shows the open
+                    ' dialog again.
                     DragFileName = file
                     Button1_Click(Nothing, Nothing)
                 End If
 
             End If
             DragFileName = ""
+            CommandlineFile = ""
             HandleDroppedFilesLock = False
         End If
         Err.Clear()
@@ -356,6 +358,10 @@ Err4:
                                         File.Delete(destf)
                                     End If
                                     File.WriteAllBytes(destf, bContent)
+                                    If Err.Number <> 0 Then
+                                        MsgBox("File: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "could not be written", MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical, "Error")
+                                        GoTo Disaster4
+                                    End If
                                     MsgBox("Orignally signed file: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "written", MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, "OK")
                                     If CommandlineFile <> "" Then
                                         If File.Exists(CommandlineFile) Then
@@ -365,7 +371,7 @@ Err4:
                                             DoExit = True
                                         End If
                                     End If
-
+Disaster4:
                                 End If
 
 
@@ -429,7 +435,7 @@ Err5:
                     sHash = Crypto.CMS_Signature(File2beSigned, Nothing, My.Settings.hash, RadioButton2.Checked, File2beSigned, "", UU.Checked)
                     Application.DoEvents()
                     ' An existing target is deleted only after signing has produced its bytes.
-                    If File.Exists(destf) Then
+                    If File.Exists(destf) And sHash.Count > 100 Then
                         File.Delete(destf)
                     End If
 
@@ -441,6 +447,10 @@ Err5:
                         If Err.Number = 0 Then
 
                             File.WriteAllBytes(destf, sHash)
+                            If Err.Number <> 0 Then
+                                MsgBox("File: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "could not be written", MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical, "Error")
+                                GoTo Disaster5
+                            End If
 
                             MsgBox("File: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "Signed OK", MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, "OK")
 
@@ -520,6 +530,7 @@ NoLicense:
         If RadioButton1.Checked = True And RadioButton2.Checked = True And RadioButton3.Checked = True Then
             RadioButton1.Checked = True
         End If
+        UU.Checked = My.Settings.UU
 
 
 
@@ -564,8 +575,6 @@ NoLicense:
             End If
         End If
 
-
-        UU.Checked = My.Settings.UU
 
 Err1:
         Err.Clear()
