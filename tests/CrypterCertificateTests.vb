@@ -34,7 +34,7 @@ Public Class CrypterCertificateTests
                 Case "issuer"
                     PKCS7Crypter.Crypto.IssuerFilter = String.Join(" ", Enumerable.Range(0, KeyId.Length \ 2).Select(Function(Index) KeyId.Substring(Index * 2, 2)))
                 Case "certificate"
-                    PKCS7Crypter.Crypto.CertFilter = "cn=dave"
+                    PKCS7Crypter.Crypto.CertFilter = "CN=dave"
                 Case "time"
                     PKCS7Crypter.Crypto.ForceTimeExpriration = True
             End Select

@@ -6,15 +6,24 @@ Imports System.Security.Cryptography.X509Certificates
 ''' </summary>
 Public Class CrypterWindowTests
 
+    ''' <summary>
+    ''' Chooses the file and runs, with controls checked for use from another thread, as under a
+    ''' debugger.
+    ''' </summary>
     Private Shared Function Run(ByVal Window As PKCS7Crypter.IxdaRen, ByVal Choose As Button, ByVal FilePath As String,
                                 ByVal Answer As Func(Of Form, Boolean)) As List(Of String)
-        Return AnsweringDialogs(Function(Dialog) Answer(Dialog) OrElse ChooseFile(Dialog, FilePath),
-                                Sub()
-                                    Choose.PerformClick()
-                                    Assert.False(Window.AlwaysFolder.Enabled)
-                                    Window.Button3.PerformClick()
-                                    WaitFor(Window.BackgroundWorker1)
-                                End Sub)
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Return AnsweringDialogs(Function(Dialog) Answer(Dialog) OrElse ChooseFile(Dialog, FilePath),
+                                    Sub()
+                                        Choose.PerformClick()
+                                        Assert.False(Window.AlwaysFolder.Enabled)
+                                        Window.Button3.PerformClick()
+                                        WaitFor(Window.BackgroundWorker1)
+                                    End Sub)
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
     End Function
 
     <Fact>

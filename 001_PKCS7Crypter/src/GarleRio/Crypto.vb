@@ -699,7 +699,7 @@ Module Crypto
                     If MyCertificate9 Is Nothing = False Then
                         Dim tmpIN9 As String = ""
                         tmpIN9 = LCase(Trim(MyCertificate9.IssuerName.Name))
-                        If InStr(Replace(tmpIN9, " ", ""), Replace(CertFilter, " ", "")) > 0 Then
+                        If InStr(Replace(tmpIN9, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
                             NewCC.Add(MyCertificate9)
                         End If
                     End If
@@ -1521,6 +1521,7 @@ Again101:
 
                     End While
                 End If
+                userCaStore1.Close()
 
 
             End If
@@ -1552,6 +1553,7 @@ Again101:
                         End If
                     End While
                 End If
+                userCaStore2.Close()
             End If
 
 

@@ -823,7 +823,7 @@ RetIMP:
                         If oX Is Nothing = False Then
                             Dim Subj As String = ""
                             Subj = LCase(Trim(oX.IssuerName.Name))
-                            If InStr(Replace(Subj, " ", ""), Replace(CertFilter, " ", "")) > 0 Then
+                            If InStr(Replace(Subj, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
                                 sum.Add(oX)
                             End If
                         End If
@@ -947,6 +947,7 @@ RetIMP:
                         End If
                     Next
                 End If
+                store.Close()
                 '----------------------------------------------------
             End If
 
@@ -976,6 +977,7 @@ RetIMP:
                         '----------------------------------------------------
                     Next
                 End If
+                storead.Close()
             End If
 
             '****************************************************************************************
@@ -1331,7 +1333,7 @@ RetIMP:
             End If
             CMSOBJ.Decode(Data)
 
-            CMSOBJ.CheckSignature(True) 'Check with trust
+            CMSOBJ.CheckSignature(True) 'Checks the signature only, not the trust in the signer's certificate
 
             Dim ItemEnumerator As SignerInfoEnumerator
             ItemEnumerator = CMSOBJ.SignerInfos.GetEnumerator()
@@ -1633,7 +1635,7 @@ RetIMP:
                                     File.Copy(FileName, PrintedFileName, True)
                                     If File.Exists(PrintedFileName) = True Then
                                         Err.Clear()
-                                        Data = File.ReadAllBytes(FileName)
+                                        Data = File.ReadAllBytes(PrintedFileName)
                                         If Data.Length > 0 Then
                                             cInfo = Nothing
                                             cInfo = New ContentInfo(Data)

@@ -122,11 +122,12 @@ Public Class IxdaRen
 
     ''' <summary>
     ''' Store and folder controls are locked so the recipient sources cannot change between choosing
-    ''' a file and running. Button3 is switched on.
+    ''' a file and running. Button3 is switched off, so a run cannot be started twice; choosing a file
+    ''' switches it on.
     ''' </summary>
     Private Sub disableall()
         ' On Error Resume Next
-        If Button3.Enabled = False Then Button3.Enabled = True
+        If Button3.Enabled = True Then Button3.Enabled = False
 
         FolderButton.Enabled = False
         AlwaysFolderButton.Enabled = False
@@ -750,7 +751,7 @@ nomoreliccheck:
                 End If
                 If _CurrentTask = CurrntlyDoing.none Then GoTo noaction
                 Err.Clear()
-                disableall()
+                Me.Invoke(New MethodInvoker(AddressOf disableall))
                 Application.DoEvents()
                 Dim actionfiles() As String = New String() {}
                 Array.Resize(actionfiles, 1)
