@@ -7,7 +7,7 @@ Imports System.Security.Cryptography.X509Certificates
 ''' <summary>
 ''' GarleRio.SelravioCrypto and GarleRio.PlainHelperThreadSafe as a COM client uses them: created
 ''' by ProgId and called late bound. alice (issued by the trusted test CA) and an expired
-''' timestamping certificate are in My with their keys.
+''' timestamping certificate are in My with their keys, frank (issued by the same CA) without his.
 ''' </summary>
 Public Class ComTests
 
@@ -76,6 +76,12 @@ Public Class ComTests
         Dim Hash As Byte() = HashAlgorithm.Create(Algorithm).ComputeHash(Encoding.UTF8.GetBytes("a document"))
         Dim Signature As Byte() = NewCrypto().SignHashBA(Alice.SerialNumber, "", Hash)
         Assert.True(CType(Alice.PublicKey.Key, RSACryptoServiceProvider).VerifyHash(Hash, CryptoConfig.MapNameToOID(Algorithm), Signature))
+    End Sub
+
+    <Fact>
+    Public Sub SignHashWithACertificateWhoseKeyIsNotHereGivesNothing()
+        Dim Frank As New X509Certificate2(Path.Combine(Certificates, "frank.cer"))
+        Assert.Empty(NewCrypto().SignHashBA(Frank.SerialNumber, "", SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("a document"))))
     End Sub
 
     <Theory>

@@ -2,7 +2,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 ''' <summary>
 ''' The recipient rules under the crypter's jobs. tests/run.sh puts alice (issued by the test CA,
-''' with her key) and an expired certificate in My, carol (signing only) and dave (expiring
+''' with her key), an expired certificate and frank (signing only, no key) in My, carol (signing only) and dave (expiring
 ''' tomorrow) in AddressBook, and bob in a folder.
 ''' </summary>
 Public Class CrypterCertificateTests

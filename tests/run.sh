@@ -48,11 +48,13 @@ mkdir -p "$home/.config/.mono/new-certs/Trust"
 cp "$certs/ca.pem" "$home/.config/.mono/new-certs/Trust/$(openssl x509 -hash -noout -in "$certs/ca.pem").0"
 make_certificate alice digitalSignature,keyEncipherment ca 365             # in My, with its key
 make_certificate tsa digitalSignature ca 2020 critical,timeStamping         # in My, with its key, expired
+make_certificate frank digitalSignature ca 365                            # in My, without its key
 make_certificate bob digitalSignature,keyEncipherment self 365            # in the "always" folder
 make_certificate carol digitalSignature self 365                          # in AddressBook, signing only
 make_certificate dave keyEncipherment self 1                              # in AddressBook, expires tomorrow
 certmgr -add -c -p test My "$certs/alice.pfx" >/dev/null
 certmgr -add -c -p test My "$certs/tsa.pfx" >/dev/null
+certmgr -add -c My "$certs/frank.cer" >/dev/null
 certmgr -add -c AddressBook "$certs/carol.cer" >/dev/null
 certmgr -add -c AddressBook "$certs/dave.cer" >/dev/null
 cp "$certs/bob.cer" "$certs/always/"

@@ -453,7 +453,8 @@ Public Class SelravioCrypto
     End Property
     ''' <summary>
     ''' Lookup through CertObj only. It succeeds when a certificate with a non-empty subject is
-    ''' returned without error. Without a serial or thumbprint it returns False.
+    ''' returned without error and its private key opens as an RSA provider. Without a serial or
+    ''' thumbprint it returns False.
     ''' </summary>
     Function GetPrivateKeyNET(ByVal SerialNumber As String, ByVal FingerPrint As String, ByRef X509Cert As X509Certificate, ByRef PrivateKey As RSACryptoServiceProvider) As Boolean Implements iSelravioCrytpto.GetPrivateKeyNET
         On Error Resume Next
@@ -467,7 +468,7 @@ Public Class SelravioCrypto
                 If Err.Number = 0 Then
                     X509Cert = CertObj
                     PrivateKey = CertObj.PrivateKey
-                    myreturn = True
+                    myreturn = PrivateKey IsNot Nothing
                     ' The PIN cache is consulted only after a match, and only when a thumbprint
                     ' was given.
                     If FingerPrint <> "" Then
@@ -645,7 +646,7 @@ Public Class SelravioCrypto
             End If
 
             If Not mybool Then 'something went wrong, use older method
-                RetryWithOtherPRovidertype = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
+                returnvalue = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
             End If
 
             If mybool Then
@@ -729,7 +730,7 @@ Public Class SelravioCrypto
                             ' the provider does not ask for it.
                             If _PIN <> "" Then
                                 cParams.KeyPassword = _sPIN
-                                cParams.Flags = CspProviderFlags.NoPrompt
+                                cParams.Flags = cParams.Flags Or CspProviderFlags.NoPrompt
 
                             End If
                             logge("Flags: " & cParams.Flags)
@@ -741,8 +742,8 @@ Public Class SelravioCrypto
                             ' second attempt also counts as a failure. Example: KeySpec 2 fails,
                             ' so 1 is tried, then 2 again.
                             If Err.Number <> 0 Then
-                                Err.Clear()
                                 logge("Problems with Keynumber " & key_Number & " Error: " & Err.Number & " : " & Err.Description)
+                                Err.Clear()
                                 If key_Number = 1 Then
                                     key_Number = 2
                                 Else
@@ -793,7 +794,8 @@ Public Class SelravioCrypto
             Else
                 logge("No Cert Found")
             End If
-            ' The Last* values are set only when a key was obtained through the CAPICOM path.
+            ' The Last* values are set only when a key was obtained through the CAPICOM path or the
+            ' older method it falls back to.
             If returnvalue = True Then
                 LastX509Cert = X509Cert
                 LastPublicKey = Bytes2hex(X509Cert.GetPublicKey, False)
@@ -1177,6 +1179,7 @@ Public Class SelravioCrypto
                                         returnsig = signedCms.Encode
                                         returnByteArry = returnsig
                                     Else
+                                        Err.Clear()
                                         Signer.IncludeOption = X509IncludeOption.EndCertOnly
                                         signedCms.SignerInfos(0).ComputeCounterSignature(Signer)
                                         If Err.Number = 0 Then
