@@ -142,6 +142,16 @@ Public Class ComTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The three copies of RegCOMServer, where oleaut32 is not to be had.
+    ''' </summary>
+    <Fact>
+    Public Sub PerUserTypeLibraryRegistrationIsNotReportedWhenItCannotBeCalled()
+        Assert.False(New Licensing.RegCOMServer().OaEnablePerUserRegistration())
+        Assert.False(New PKCS7Crypter.RegCOMServer().OaEnablePerUserRegistration())
+        Assert.False(New GarleRio.RegCOMServer().OaEnablePerUserRegistration())
+    End Sub
+
     <Fact>
     Public Sub PlainHelpersGiveTheirResults()
         Dim Helper As Object = CreateObject("GarleRio.PlainHelperThreadSafe")

@@ -72,19 +72,19 @@ Namespace GarleRio
             ByVal tSysKind As System.Runtime.InteropServices.ComTypes.SYSKIND) As Integer
 
         Private Declare Function FreeLibrary Lib "kernel32" ( _
-                            ByVal hLibModule As Integer) As Integer
+                            ByVal hLibModule As IntPtr) As Integer
 
 
         Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" ( _
-        <MarshalAs(UnmanagedType.VBByRefStr)> ByVal lpLibFileName As String) As Integer
+        <MarshalAs(UnmanagedType.VBByRefStr)> ByVal lpLibFileName As String) As IntPtr
 
         Private Declare Function GetProcAddress Lib "kernel32" ( _
-                        ByVal hModule As Integer, _
+                        ByVal hModule As IntPtr, _
         <MarshalAs(UnmanagedType.VBByRefStr)> _
-                        ByVal lpProcName As String) As Integer
+                        ByVal lpProcName As String) As IntPtr
 
         Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" ( _
-                            ByVal lpPrevWndFunc As Integer, _
+                            ByVal lpPrevWndFunc As IntPtr, _
                             ByVal hWnd As Integer, _
                             ByVal Msg As UInt32, _
                             ByVal wParam As System.UIntPtr, _
@@ -175,8 +175,8 @@ Namespace GarleRio
 
         ''' <summary>
         ''' Registers or unregisters the type library in strFile after redirecting HKEY_CLASSES_ROOT
-        ''' to HKCU\Software\Classes. Returns False when the file is missing or a call returns
-        ''' nonzero.
+        ''' to HKCU\Software\Classes, and restores it before returning. Returns False when the file is
+        ''' missing or a call returns nonzero.
         ''' </summary>
         Private Function RegisterTLib(ByVal strFile As String, ByVal bRegister As Boolean) As Boolean
             'Note: This will work for type libraries with no
@@ -202,6 +202,7 @@ Namespace GarleRio
             If Not My.Computer.FileSystem.FileExists(strFile) Then
                 ' Handle error
                 bSuccess = False
+                MapHKCLasses2HKCU("null")
                 Return bSuccess
             End If
 
@@ -245,6 +246,7 @@ Namespace GarleRio
             Else
                 bSuccess = False
             End If
+            MapHKCLasses2HKCU("null")
             Return bSuccess
         End Function
 
@@ -261,7 +263,7 @@ Namespace GarleRio
             Dim DelegateType As Type = GetType(OaEnablePerUserTLibRegistration)
 
             OaEnablePerUserRegistration = _
-                (QuickInvoke(ModuleName, MethodName, DelegateType) = 0)
+                Object.Equals(QuickInvoke(ModuleName, MethodName, DelegateType), 0)
 
         End Function
 
@@ -275,8 +277,8 @@ Namespace GarleRio
 
             On Error Resume Next
 
-            Dim FunctionPointer As Integer = Nothing
-            Dim DLLHandle As Integer = 0
+            Dim FunctionPointer As IntPtr = IntPtr.Zero
+            Dim DLLHandle As IntPtr = IntPtr.Zero
 
             DLLHandle = LoadLibrary(FileName)
 
@@ -304,10 +306,10 @@ Namespace GarleRio
         '          - FALSE - failure
         Public Function RegisterServer(ByRef DllServerPath As String, ByRef bRegister As Boolean, Optional ByVal RegisterGlobally As Boolean = True) As Boolean
 
-            Dim hModule As Integer
+            Dim hModule As IntPtr
             Dim nError As Integer
             Dim bSuccess As Boolean
-            Dim pCall As Integer
+            Dim pCall As IntPtr
             ' Overriden tracks whether HKEY_CLASSES_ROOT was redirected. Every path that undoes
             ' the override also clears the flag, so it is undone only once.
             Dim Overriden As Boolean = False
@@ -332,7 +334,7 @@ Namespace GarleRio
                 ' server's HRESULT, and only 0 counts as success.
                 nError = CallWindowProc(pCall, 0, 0, 0, 0)
                 'Check for success
-                If (nError = 0) Then
+                If (nError = 0 And pCall <> IntPtr.Zero) Then
                     bSuccess = True 'success
                 Else
                     bSuccess = False    'failure

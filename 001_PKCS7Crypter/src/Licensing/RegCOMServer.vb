@@ -137,6 +137,7 @@ Public Class RegCOMServer
 
         If Not My.Computer.FileSystem.FileExists(strFile) Then
             RegisterTLib = False
+            Call MapHKCLasses2HKCU("null")
             Exit Function
         End If
 
@@ -187,6 +188,7 @@ Public Class RegCOMServer
             RegisterTLib = False
 
         End If
+        Call MapHKCLasses2HKCU("null")
 
     End Function
 
@@ -198,7 +200,7 @@ Public Class RegCOMServer
         On Error Resume Next
         Const ConstTPpLib As String = "oleaut32.dll"
 
-        Return (QuickInvoke(ConstTPpLib, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)) = 0)
+        Return Object.Equals(QuickInvoke(ConstTPpLib, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
 
     End Function
 
@@ -210,8 +212,8 @@ Public Class RegCOMServer
     Private Function QuickInvoke(ByVal FileName As String, ByVal MethodName As String, ByVal DelegateFunctionType As System.Type) As Object
 
         On Error Resume Next
-        Dim lngHandle As Integer = 0
-        Dim lngPtr As Integer = 0
+        Dim lngHandle As IntPtr = IntPtr.Zero
+        Dim lngPtr As IntPtr = IntPtr.Zero
         Dim objReturnValue As Object = Nothing
 
         lngPtr = LoadLibrary(FileName)
@@ -283,19 +285,19 @@ Public Class RegCOMServer
                     ByVal nVerMinor As Short, ByVal lCID As Integer, _
                     ByVal tSysKind As ComTypes.SYSKIND) As Integer
 
-    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Int32) As Int32
+    Private Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Int32
 
     'LoadLibrary
-    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Int32
+    Private Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As IntPtr
 
     'GetProcAddress Calls the same named function in the API
-    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As Int32, ByVal lpProcName As String) As Int32
+    Private Declare Function GetProcAddress Lib "kernel32" (ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
 
     ''' <summary>
     ''' Used by RegisterServer to call a DllRegisterServer or DllUnregisterServer pointer. The value
     ''' returned is that export's result.
     ''' </summary>
-    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As Int32, ByVal hWnd As Int32, ByVal Msg As UInt32, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Int32
+    Private Declare Function CallWindowProc Lib "user32" Alias "CallWindowProcA" (ByVal lpPrevWndFunc As IntPtr, ByVal hWnd As Int32, ByVal Msg As UInt32, ByVal wParam As UIntPtr, ByVal lParam As IntPtr) As Int32
 
 #End Region
 
@@ -307,8 +309,8 @@ Public Class RegCOMServer
     ''' </summary>
     Public Function RegisterServer(ByRef DllServerPath As String, ByRef bRegister As Boolean, Optional ByVal RegisterGlobally As Boolean = True) As Boolean
 
-        Dim lonLibHandle As Int32
-        Dim lonProcAddress As Int32
+        Dim lonLibHandle As IntPtr
+        Dim lonProcAddress As IntPtr
         Dim MappedHKCU As Boolean = False
 
         If Not (RegisterGlobally) Then
@@ -328,7 +330,7 @@ Public Class RegCOMServer
                 lonProcAddress = GetProcAddress(lonLibHandle, "DllUnregisterServer")
             End If
 
-            If CallWindowProc(lonProcAddress, CType(0, Int32), CType(0, UInt32), CType(0, UIntPtr), CType(0, IntPtr)) = 0 Then
+            If lonProcAddress <> IntPtr.Zero AndAlso CallWindowProc(lonProcAddress, CType(0, Int32), CType(0, UInt32), CType(0, UIntPtr), CType(0, IntPtr)) = 0 Then
                 Return True
             Else
                 Return False

@@ -61,7 +61,7 @@ Public Class RegCOMServer
 
 	Private Declare Function FreeLibrary Lib "kernel32" _
 		Alias "FreeLibrary" _
-		(ByVal hLibModule As Integer) As Integer
+		(ByVal hLibModule As IntPtr) As Integer
 
 #End Region
 
@@ -69,14 +69,14 @@ Public Class RegCOMServer
 
 	Private Declare Function LoadLibrary Lib "kernel32" _
 		Alias "LoadLibraryA" _
-		(ByVal lpLibFileName As String) As Integer
+		(ByVal lpLibFileName As String) As IntPtr
 	Private Declare Function GetProcAddress Lib "kernel32" _
 		Alias "GetProcAddress" _
-		(ByVal hModule As Integer, _
-		ByVal lpProcName As String) As Integer
+		(ByVal hModule As IntPtr, _
+		ByVal lpProcName As String) As IntPtr
 	Private Declare Function CallWindowProc Lib "user32" _
 		Alias "CallWindowProcA" _
-		(ByVal lpPrevWndFunc As Integer, _
+		(ByVal lpPrevWndFunc As IntPtr, _
 		ByVal hWnd As Integer, _
 		ByVal Msg As UInteger, _
 		ByVal wParam As UIntPtr, _
@@ -159,7 +159,8 @@ Public Class RegCOMServer
 
 	''' <summary>
 	''' Returns False if the file is missing, the library cannot be loaded, or the registry call
-	''' fails. HKEY_CLASSES_ROOT is redirected to the current user before loading.
+	''' fails. HKEY_CLASSES_ROOT is redirected to the current user before loading and restored before
+	''' returning.
 	''' </summary>
 	Private Function RegisterTLib(ByVal strFile As String, _
 	  ByVal bRegister As Boolean) As Boolean
@@ -168,6 +169,7 @@ Public Class RegCOMServer
 		setOAPERUSERTLIBREG(False, False)
 		MapHKCLasses2HKCU()
 		If My.Computer.FileSystem.FileExists(strFile) = False Then
+			MapHKCLasses2HKCU("null")
 			Return False
 		End If
 
@@ -177,6 +179,7 @@ Public Class RegCOMServer
 				Dim lRegResult As Integer = 0
 				If bRegister Then
 					lRegResult = RegisterTypeLib(TPLib, strFile, Nothing)
+					MapHKCLasses2HKCU("null")
 					If lRegResult = 0 Then
 						Return True
 					Else
@@ -195,6 +198,7 @@ Public Class RegCOMServer
 					' must be present to unregister it.
 					lRegResult = UnRegisterTypeLib(TLibAttr.guid, TLibAttr.wMajorVerNum, _
 					 TLibAttr.wMinorVerNum, TLibAttr.lcid, TLibAttr.syskind)
+					MapHKCLasses2HKCU("null")
 					TLibAttr = Nothing
 
 					' The attribute block belongs to the type library and has to be handed back
@@ -207,6 +211,7 @@ Public Class RegCOMServer
 					End If
 				End If
 			Case Else
+				MapHKCLasses2HKCU("null")
 				Return False
 		End Select
 	End Function
@@ -214,8 +219,8 @@ Public Class RegCOMServer
 	Public Function OaEnablePerUserRegistration() As Boolean
 		On Error Resume Next
 		Dim [lib] As String = "oleaut32.dll"
-		Return (QuickInvoke([lib], "OaEnablePerUserTLibRegistration", _
-		  GetType(OaEnablePerUserTLibRegistration)) = CType(0, Integer))
+		Return Object.Equals(QuickInvoke([lib], "OaEnablePerUserTLibRegistration", _
+		  GetType(OaEnablePerUserTLibRegistration)), 0)
 	End Function
 
 	''' <summary>
@@ -226,8 +231,8 @@ Public Class RegCOMServer
 	  ByVal MethodName As String, _
 	  ByVal DelegateFunctionType As System.Type) As Object
 		On Error Resume Next
-		Dim iFuncAddr As Integer = (0)
-		Dim iLibAddr As Integer = (0)
+		Dim iFuncAddr As IntPtr = IntPtr.Zero
+		Dim iLibAddr As IntPtr = IntPtr.Zero
 		Dim oReturn As Object = Nothing
 
 		iLibAddr = LoadLibrary(FileName)
@@ -255,8 +260,8 @@ Public Class RegCOMServer
 	  ByRef bRegister As Boolean, _
 	  Optional ByVal RegisterGlobally As Boolean = True _
 	  ) As Boolean
-		Dim DllHandle As Integer
-		Dim regfunction As Integer
+		Dim DllHandle As IntPtr
+		Dim regfunction As IntPtr
 		Dim regfuncname As String
 		Dim ret As Integer
 
@@ -280,7 +285,7 @@ Public Class RegCOMServer
 			' The export's address goes through CallWindowProc. The entry points take no
 			' arguments, and 0 means success.
 			ret = CallWindowProc(regfunction, 0, 0, 0, 0) 'here Di Dll is registriert oder entfernt
-			If ret = 0 Then
+			If ret = 0 And regfunction <> IntPtr.Zero Then
 				RegisterServer = True
 			Else
 				RegisterServer = False
@@ -293,7 +298,7 @@ Public Class RegCOMServer
 		Finally
 			Try
 				' A handle of 0 means LoadLibrary failed, so there is nothing to free.
-				If DllHandle Then
+				If DllHandle <> IntPtr.Zero Then
 					FreeLibrary(DllHandle)
 				End If
 
