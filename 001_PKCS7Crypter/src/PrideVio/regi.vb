@@ -101,8 +101,9 @@ Module regi
         If RegKey Is Nothing Then
             Exit Function
         End If
+        Err.Clear()
         RegKey.SetValue(wert, value, Microsoft.Win32.RegistryValueKind.DWord)
-        regwrite = True
+        regwrite = (Err.Number = 0)
         Err.Clear()
     End Function
 
@@ -126,8 +127,9 @@ Module regi
         If RegKey Is Nothing Then
             Exit Function
         End If
+        Err.Clear()
         RegKey.SetValue(wert, value, Microsoft.Win32.RegistryValueKind.String)
-        regwrite = True
+        regwrite = (Err.Number = 0)
         Err.Clear()
     End Function
 
@@ -220,7 +222,7 @@ Module regi
                         RegKey = Microsoft.Win32.Registry.Users.OpenSubKey("", Write_able)
                         RegKey = RegKey.CreateSubKey(Pfad, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                     End If
-                Case LCase("HKCCNT_CONFIG")
+                Case LCase("HKCC"), LCase("HKEY_CURRENT_CONFIG")
                     RegKey = Microsoft.Win32.Registry.CurrentConfig.OpenSubKey(Pfad, Write_able)
                     If RegKey Is Nothing Then
                         RegKey = Microsoft.Win32.Registry.CurrentConfig.OpenSubKey("", Write_able)
@@ -881,12 +883,12 @@ Module regi
                     .Volume = 100
                 End With
                 oVoice.Speak(Text2Speak, 3)
-                Do Until AbortSpeak = True
+                Do Until AbortSpeak = True Or oVoice.WaitUntilDone(0)
                     System.Threading.Thread.Sleep(100)
                 Loop
                 oVoice = Nothing
             Catch ex As Exception
-                oVoice.speak(" ", 2)
+                If oVoice IsNot Nothing Then oVoice.speak(" ", 2)
                 oVoice = Nothing
             End Try
         End If
@@ -986,6 +988,7 @@ Module regi
     Private SelravioLibsInstalledCache As String = ""
     Public ReadOnly Property SelravioLibsInstalled() As Boolean
         Get
+            On Error Resume Next
             Err.Clear()
             Dim returnstring As Boolean = False
             If SelravioLibsInstalledCache = "true" Or SelravioLibsInstalledCache = "false" Then

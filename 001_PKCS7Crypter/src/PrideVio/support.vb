@@ -27,6 +27,8 @@ Module translate
         On Error Resume Next
         translateit_cache = ""
         translateit_orig = ""
+        LastTransLate = ""
+        LastTransLateResult = ""
         translator.ClearCache()
         unload_translator()
         langid = -1
