@@ -74,17 +74,27 @@ Public Class SignerTests
         Assert.True(OpenSslVerifies(Signature, Document, False))
     End Sub
 
-    <Fact>
-    Public Sub SigningToAPlaceThatCannotBeWrittenSaysSo()
+    ''' <summary>
+    ''' A signature, or the content of a signed .p7m, saved where nothing can be written.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub SavingToAPlaceThatCannotBeWrittenSaysSo(ByVal AlreadySigned As Boolean)
         FirstUse(0)
         Dim Document As String = NewDocument("offer.txt", "an offer")
+        Dim Chosen As String = Document
+        If AlreadySigned Then
+            Chosen = Document & ".p7m"
+            File.WriteAllBytes(Chosen, GarleRio.Crypto.CMS_Signature(Document, Nothing, 2, False, Document))
+        End If
         OnUiThread(Sub()
                        Using Window As New TelteFen.CMSSignerForm()
                            Window.Show()
-                           Assert.Equal({"Error"}, AnsweringDialogs(Function(Dialog) ChooseFile(Dialog, Document, "/proc/offer.p7m"),
+                           Assert.Equal({"Error"}, AnsweringDialogs(Function(Dialog) ChooseFile(Dialog, Chosen, "/proc/offer.p7m"),
                                                                     Sub()
                                                                         Window.Button1.PerformClick()
-                                                                        Window.Button1.PerformClick()
+                                                                        If Not AlreadySigned Then Window.Button1.PerformClick()
                                                                     End Sub))
                        End Using
                    End Sub)
