@@ -278,8 +278,7 @@ Namespace GarleRio
         Public Shared ReadOnly Property RandomNumberFromTo(ByVal toVal As Integer) As Integer
             Get
                 On Error Resume Next
-                Dim tmp As Integer = PlainHelper.RandomNumberFromTo(toVal)
-                Return tmp
+                Return PlainHelper.RandomNumberFromTo(toVal)
             End Get
         End Property
 

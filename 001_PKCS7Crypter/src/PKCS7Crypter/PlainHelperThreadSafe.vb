@@ -43,28 +43,28 @@ Public Class PlainHelperThreadSafe
 	''' </summary>
 	Public Shared Sub WriteEventLog4Solar(ByVal Value As String, Optional ByVal EventID As Integer = 0)
 		On Error Resume Next
-		Dim bHole As Boolean = False
+		Dim HasToWrite As Boolean = False
 		If Trim(Value) = "" Then
 		Else
 			If EventID < 1000 Then
-				bHole = True
+				HasToWrite = True
 			End If
 			If EventID = 5011 Then
-				bHole = True
+				HasToWrite = True
 			End If
 			If InStr(LCase(Value), LCase("Procsessing took")) > 0 Then
-				bHole = True
+				HasToWrite = True
 			End If
 			If EventID = 9001 Then
-				bHole = True
+				HasToWrite = True
 			End If
 			If EventID = 9002 Then
-				bHole = True
+				HasToWrite = True
 			End If
 			If EventID = 5050 Then
-				bHole = True
+				HasToWrite = True
 			End If
-			If bHole Then
+			If HasToWrite Then
 				PlainHelper.WriteEventLog(CStr(Process.GetCurrentProcess.Id) & ":" & CStr(Thread.CurrentThread.ManagedThreadId) & ": " & Value, "Selravio", EventLogEntryType.Information, EventID)
 			End If
 		End If
@@ -128,13 +128,13 @@ Public Class PlainHelperThreadSafe
 	''' </summary>
 	Public Shared Function Logge(ByVal was As String, Optional ByVal LogPath As String = "") As Boolean
 		On Error Resume Next
-		Dim ThreadID As String = ""
+		Dim LogString As String = ""
 		Dim ret As Boolean = True
 		Dim LogFileName As String = ""
 		If LogPath <> "" Then
 			If InStr(LogPath, "\") = 0 Then
 				If InStr(LogPath, ":") = 0 Then
-					ThreadID = LogPath
+					LogString = LogPath
 					LogPath = ""
 				End If
 			End If
@@ -158,10 +158,10 @@ Public Class PlainHelperThreadSafe
 				If Right(LogPath, 1) <> System.IO.Path.DirectorySeparatorChar Then
 					LogPath = LogPath & System.IO.Path.DirectorySeparatorChar
 				End If
-				If Trim(ThreadID) = "" Then
+				If Trim(LogString) = "" Then
 					LogFileName = LogPath & CStr(Process.GetCurrentProcess.Id) & "_" & CStr(Thread.CurrentThread.ManagedThreadId) & ".txt"
 				Else
-					LogFileName = LogPath & CStr(Process.GetCurrentProcess.Id) & "_" & CStr(Thread.CurrentThread.ManagedThreadId) & "_" & ThreadID & ".txt"
+					LogFileName = LogPath & CStr(Process.GetCurrentProcess.Id) & "_" & CStr(Thread.CurrentThread.ManagedThreadId) & "_" & LogString & ".txt"
 				End If
 				If Right(was, 2) <> vbCrLf Then
 					was = was & vbCrLf
@@ -176,8 +176,7 @@ Public Class PlainHelperThreadSafe
 	Public Shared ReadOnly Property RandomNumberFromTo(ByVal toVal As Integer) As Integer
 		Get
 			On Error Resume Next
-			Dim i As Integer = PlainHelper.RandomNumberFromTo(toVal)
-			Return i
+			Return PlainHelper.RandomNumberFromTo(toVal)
 		End Get
 	End Property
 

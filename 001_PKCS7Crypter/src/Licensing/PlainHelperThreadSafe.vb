@@ -21,8 +21,7 @@ Public Class PlainHelperThreadSafe
         'BuildString2MD5_HEX
 
         Err.Clear()
-        Dim cValue As String = PlainHelper.GenerateMD5_HEX(strSource)
-        Return cValue
+        Return PlainHelper.GenerateMD5_HEX(strSource)
 
     End Function
 
@@ -65,24 +64,24 @@ Public Class PlainHelperThreadSafe
     Public Shared Sub WriteEventLog4Solar(ByVal Value As String, Optional ByVal EventID As Integer = 0)
         On Error Resume Next
         'event-log sub -> just some messages
-        Dim HaveItBoolean As Boolean = False
+        Dim HasToWrite As Boolean = False
 
         If Not Trim(Value) = "" Then
             ' errors are coming from anywhere and do mean have an Exeption/Error CODE > 0
-            If EventID < 1000 Then HaveItBoolean = True
+            If EventID < 1000 Then HasToWrite = True
 
-            If EventID = 5011 Then HaveItBoolean = True
+            If EventID = 5011 Then HasToWrite = True
 
             If InStr(LCase(Value), LCase("Procsessing took")) > 0 Then
-                HaveItBoolean = True
+                HasToWrite = True
             End If
 
-            If EventID = 9001 Then HaveItBoolean = True
-            If EventID = 9002 Then HaveItBoolean = True
+            If EventID = 9001 Then HasToWrite = True
+            If EventID = 9002 Then HasToWrite = True
 
-            If EventID = 5050 Then HaveItBoolean = True
+            If EventID = 5050 Then HasToWrite = True
 
-            If HaveItBoolean = True Then
+            If HasToWrite = True Then
 
                 PlainHelper.WriteEventLog(Process.GetCurrentProcess.Id & ":" & Threading.Thread.CurrentThread.ManagedThreadId & ": " & Value, "Selravio", EventLogEntryType.Information, EventID)
 
@@ -164,17 +163,17 @@ Public Class PlainHelperThreadSafe
 
         On Error Resume Next
         Dim FileName As String = ""
-        Dim LogFile As String = ""
+        Dim LogString As String = ""
 
         Dim result As Boolean = True
 
-        LogFile = ""
+        LogString = ""
 
         ' A LogPath with no "\" and no ":" is taken as a file-name suffix, not a folder.
         If LogPath <> "" Then
             If InStr(LogPath, "\") = 0 Then
                 If InStr(LogPath, ":") = 0 Then
-                    LogFile = LogPath
+                    LogString = LogPath
                     LogPath = ""
                 End If
             End If
@@ -192,12 +191,12 @@ Public Class PlainHelperThreadSafe
             If Directory.Exists(LogPath) Then
                 If Not Right(LogPath, 1) = Path.DirectorySeparatorChar Then LogPath = LogPath & Path.DirectorySeparatorChar
 
-                If Trim(LogFile) = "" Then
+                If Trim(LogString) = "" Then
                     ' One file per process and thread, e.g. c:\log\4321_12.txt or
                     ' c:\log\4321_12_trace.txt, so threads never append to the same file.
                     FileName = LogPath & Process.GetCurrentProcess.Id & "_" & Threading.Thread.CurrentThread.ManagedThreadId & ".txt"
                 Else
-                    FileName = LogPath & Process.GetCurrentProcess.Id & "_" & Threading.Thread.CurrentThread.ManagedThreadId & "_" & LogFile & ".txt"
+                    FileName = LogPath & Process.GetCurrentProcess.Id & "_" & Threading.Thread.CurrentThread.ManagedThreadId & "_" & LogString & ".txt"
                 End If
 
                 ' Ensures each entry ends its own line.
@@ -216,8 +215,7 @@ Public Class PlainHelperThreadSafe
     Public Shared ReadOnly Property RandomNumberFromTo(ByVal toVal As Integer) As Integer
         Get
             On Error Resume Next
-            Dim ThingBack As Int32 = PlainHelper.RandomNumberFromTo(toVal)
-            Return ThingBack
+            Return PlainHelper.RandomNumberFromTo(toVal)
         End Get
     End Property
 
