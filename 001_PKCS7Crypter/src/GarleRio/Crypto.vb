@@ -644,19 +644,18 @@ Module Crypto
         If IssuerFilter <> "" And CertCol.Count > 0 Then
             If Err.Number = 0 Then
                 Dim NewCC As New X509Certificate2Collection
-                Dim MyCertificate9 As X509Certificate2
+                Dim OneCert As X509Certificate2
 
-                Dim eun9 As X509Certificate2Enumerator = CertCol.GetEnumerator()
-                While eun9.MoveNext
-                    MyCertificate9 = eun9.Current
-                    If MyCertificate9 Is Nothing = False Then
+                Dim CertEnum As X509Certificate2Enumerator = CertCol.GetEnumerator()
+                While CertEnum.MoveNext
+                    OneCert = CertEnum.Current
+                    If OneCert Is Nothing = False Then
 
                         Dim ext_ As X509Extension = Nothing
-                        Dim THEext_enum1_ As X509ExtensionEnumerator = MyCertificate9.Extensions.GetEnumerator()
-                        While THEext_enum1_.MoveNext
-                            ext_ = THEext_enum1_.Current
+                        Dim ExtEnum As X509ExtensionEnumerator = OneCert.Extensions.GetEnumerator()
+                        While ExtEnum.MoveNext
+                            ext_ = ExtEnum.Current
 
-                            Dim IzExt_ As String = ext_.Oid.FriendlyName
                             If ext_.Oid.FriendlyName = "Authority Key Identifier" Or ext_.Oid.Value = "2.5.29.35" Then
                                 Err.Clear()
                                 Dim BA_KID() As Byte = ext_.RawData
@@ -667,7 +666,7 @@ Module Crypto
                                         If HS_KID Is Nothing Then HS_KID = ""
                                         If HS_KID <> "" Then
                                             If InStr(HS_KID, IssuerFilter) > 0 Then
-                                                NewCC.Add(MyCertificate9)
+                                                NewCC.Add(OneCert)
                                             End If
                                         End If
                                         Exit While
@@ -690,17 +689,17 @@ Module Crypto
         If CertFilter <> "" And CertCol.Count > 0 Then
             If Err.Number = 0 Then
                 Dim NewCC As New X509Certificate2Collection
-                Dim MyCertificate9 As X509Certificate2
+                Dim OneCert As X509Certificate2
 
 
-                Dim eun9 As X509Certificate2Enumerator = CertCol.GetEnumerator()
-                While eun9.MoveNext
-                    MyCertificate9 = eun9.Current
-                    If MyCertificate9 Is Nothing = False Then
-                        Dim tmpIN9 As String = ""
-                        tmpIN9 = LCase(Trim(MyCertificate9.IssuerName.Name))
-                        If InStr(Replace(tmpIN9, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
-                            NewCC.Add(MyCertificate9)
+                Dim CertEnum As X509Certificate2Enumerator = CertCol.GetEnumerator()
+                While CertEnum.MoveNext
+                    OneCert = CertEnum.Current
+                    If OneCert Is Nothing = False Then
+                        Dim IssName As String = ""
+                        IssName = LCase(Trim(OneCert.IssuerName.Name))
+                        If InStr(Replace(IssName, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
+                            NewCC.Add(OneCert)
                         End If
                     End If
 
@@ -715,23 +714,23 @@ Module Crypto
         If ForceTimeExpriration = True And CertCol.Count > 0 Then
             If Err.Number = 0 Then
                 Dim NewCC As New X509Certificate2Collection
-                Dim MyCertificate9 As X509Certificate2
+                Dim OneCert As X509Certificate2
 
-                Dim eun9 As X509Certificate2Enumerator = CertCol.GetEnumerator()
-                While eun9.MoveNext
-                    MyCertificate9 = eun9.Current
-                    If MyCertificate9 Is Nothing = False Then
-                        Dim DaysDeathReverne As Date = Today
-                        Dim DaysLifeReverne As Date = Today
+                Dim CertEnum As X509Certificate2Enumerator = CertCol.GetEnumerator()
+                While CertEnum.MoveNext
+                    OneCert = CertEnum.Current
+                    If OneCert Is Nothing = False Then
+                        Dim MyNoAfter As Date = Today
+                        Dim MyNoBefore As Date = Today
 
-                        DaysDeathReverne = MyCertificate9.NotAfter
-                        DaysLifeReverne = MyCertificate9.NotBefore
+                        MyNoAfter = OneCert.NotAfter
+                        MyNoBefore = OneCert.NotBefore
 
-                        Dim DeadDaysCount As Long = DateDiff(DateInterval.Day, Today, DaysDeathReverne) - 1
-                        Dim AliveDaysCount As Long = DateDiff(DateInterval.Day, DaysLifeReverne, Today) + 1
+                        Dim DeadDaysCount As Long = DateDiff(DateInterval.Day, Today, MyNoAfter) - 1
+                        Dim AliveDaysCount As Long = DateDiff(DateInterval.Day, MyNoBefore, Today) + 1
 
                         If AliveDaysCount > 0 And DeadDaysCount > 0 Then
-                            NewCC.Add(MyCertificate9)
+                            NewCC.Add(OneCert)
                         End If
                     End If
 
@@ -952,10 +951,10 @@ Module Crypto
             End If
 
 
-            Dim tmp01 As String = System.Text.Encoding.ASCII.GetString(res)
-            Dim tmp02 As String = System.Text.Encoding.ASCII.GetString(EncryptedData)
+            Dim ByteStrResult As String = System.Text.Encoding.ASCII.GetString(res)
+            Dim ByteStrEncr As String = System.Text.Encoding.ASCII.GetString(EncryptedData)
 
-            If tmp01.Length > tmp02.Length Or tmp01.Length = tmp02.Length Then
+            If ByteStrResult.Length > ByteStrEncr.Length Or ByteStrResult.Length = ByteStrEncr.Length Then
                 If ErrS = "" Then
                     ErrS = "Size of result is not correct"
                 End If
@@ -966,7 +965,7 @@ Module Crypto
                 Return DecryptedData
             End If
 
-            If InStr(tmp02, tmp01) > 0 Then
+            If InStr(ByteStrEncr, ByteStrResult) > 0 Then
                 If ErrS = "" Then
                     ErrS = "Validity of result is not correct"
                 End If
@@ -1026,16 +1025,16 @@ Module Crypto
     Public Function EncryptFileWithCerts(ByVal File2BeEncrypted As String, ByVal CertCollection As X509Certificate2Collection, Optional ByRef RecipientList() As String = Nothing, Optional ByRef EncError As String = "") As Byte()
         On Error Resume Next
         Const P7_DATA_OID As String = "1.2.840.113549.1.7.1"
-        Dim CmsR94 As New CmsRecipientCollection
+        Dim oRecipients As New CmsRecipientCollection
         Dim OrgData() As Byte = {}
         Dim Result() As Byte = {}
 
-        Dim Aoid1 As New Oid(P7_DATA_OID)
-        Dim Aoid2 As New Oid("1.2.840.113549.3.7", "3des")
-        Dim Aid1 As New AlgorithmIdentifier(Aoid2)
+        Dim oContentInfoOid As New Oid(P7_DATA_OID)
+        Dim oAlgorithm As New Oid("1.2.840.113549.3.7", "3des")
+        Dim oKeyAlgorithmIdentifier As New AlgorithmIdentifier(oAlgorithm)
         Dim Alreadyfound_Private_key As Boolean = False
         Dim CertsForFiles(-1) As String
-        Dim err99 As String = ""
+        Dim EncrError As String = ""
 
         Array.Resize(RecipientList, 0)
         Array.Resize(CertsForFiles, 0)
@@ -1043,11 +1042,11 @@ Module Crypto
 
         If CertCollection.Count > 0 And File.Exists(File2BeEncrypted) = True Then
 
-            Dim ee1 As X509Certificate2Enumerator = CertCollection.GetEnumerator()
+            Dim CertEnum As X509Certificate2Enumerator = CertCollection.GetEnumerator()
             Dim OneCert As X509Certificate2
 
-            While ee1.MoveNext
-                OneCert = ee1.Current
+            While CertEnum.MoveNext
+                OneCert = CertEnum.Current
 
                 Dim rCMS As CmsRecipient = Nothing
 
@@ -1064,13 +1063,13 @@ Module Crypto
                     End If
 
                     rCMS = New CmsRecipient(OneCert)
-                    CmsR94.Add(rCMS)
+                    oRecipients.Add(rCMS)
                 End If
                 rCMS = Nothing
 
             End While
 
-            If CmsR94.Count > 0 Then
+            If oRecipients.Count > 0 Then
 
                 Dim ec As New EnvelopedCms
 
@@ -1101,21 +1100,21 @@ Module Crypto
                 End If
 FileIsReaded:
                 If OrgData.Length > 0 Then
-                    Dim ContInf As New ContentInfo(Aoid1, OrgData)
+                    Dim ContInf As New ContentInfo(oContentInfoOid, OrgData)
 
-                    ec = New EnvelopedCms(ContInf, Aid1)
-                    ec.Encrypt(CmsR94)
+                    ec = New EnvelopedCms(ContInf, oKeyAlgorithmIdentifier)
+                    ec.Encrypt(oRecipients)
                     Result = ec.Encode()
                     ec = Nothing
                     RecipientList = CertsForFiles
                 Else
                     If Err.Number <> 0 Then
-                        err99 = Err.Description
+                        EncrError = Err.Description
 
                         If EncError Is Nothing Then EncError = ""
                         If Trim(EncError) = "" Then
-                            If Trim(err99) <> "" Then
-                                EncError = Trim(err99)
+                            If Trim(EncrError) <> "" Then
+                                EncError = Trim(EncrError)
                             End If
                         End If
                     End If
@@ -1133,31 +1132,31 @@ FileIsReaded:
 
     Public Function EncryptWithCerts(ByVal String2BeEncrypted As String, ByVal CertCollection As X509Certificate2Collection) As Byte()
         On Error Resume Next
-        Dim CmsR94 As New CmsRecipientCollection
+        Dim oRecipients As New CmsRecipientCollection
         Dim Data() As Byte = {}
         Dim Result() As Byte = {}
-        Dim Aoid2 As New Oid("1.2.840.113549.3.7", "3des")
-        Dim Aid1 As New AlgorithmIdentifier(Aoid2)
-        Dim ee1 As X509Certificate2Enumerator
+        Dim oAlgorithm As New Oid("1.2.840.113549.3.7", "3des")
+        Dim oKeyAlgorithmIdentifier As New AlgorithmIdentifier(oAlgorithm)
+        Dim CertEnum As X509Certificate2Enumerator
         Dim OneCert As X509Certificate2
 
         If CertCollection.Count > 0 Then
-            ee1 = CertCollection.GetEnumerator()
-            While ee1.MoveNext
-                OneCert = ee1.Current
+            CertEnum = CertCollection.GetEnumerator()
+            While CertEnum.MoveNext
+                OneCert = CertEnum.Current
                 Dim rCMS As CmsRecipient = Nothing
                 rCMS = New CmsRecipient(OneCert)
-                CmsR94.Add(rCMS)
+                oRecipients.Add(rCMS)
                 rCMS = Nothing
             End While
 
 
-            If CmsR94.Count > 0 Then
+            If oRecipients.Count > 0 Then
                 Dim ec As New EnvelopedCms
                 Data = Str2ByteArray("|" & String2BeEncrypted & "|")
                 Dim contI As New ContentInfo(Data)
-                ec = New EnvelopedCms(contI, Aid1)
-                ec.Encrypt(CmsR94)
+                ec = New EnvelopedCms(contI, oKeyAlgorithmIdentifier)
+                ec.Encrypt(oRecipients)
                 Result = ec.Encode()
                 ec = Nothing
             End If
@@ -1439,8 +1438,8 @@ Again101:
                 If Not Directory.Exists(StorePath) Then
                     StorePath = ""
                 Else
-                    Dim WorkF1 As New DirectoryInfo(StorePath)
-                    Dim InThisFolder1 As FileInfo() = WorkF1.GetFiles("*.cer")
+                    Dim StoreFolder As New DirectoryInfo(StorePath)
+                    Dim InThisFolder1 As FileInfo() = StoreFolder.GetFiles("*.cer")
                     If InThisFolder1.Length < 1 Then
                         StorePath = ""
                     Else
@@ -1608,12 +1607,12 @@ Again101:
             End If
 
 
-            Dim x4MyCertificate As X509Certificate2 = Nothing
+            Dim FoundCert As X509Certificate2 = Nothing
 
             If certCollection.Count = 1 Then
-                x4MyCertificate = certCollection(0)
+                FoundCert = certCollection(0)
 
-                ResultBA = x4MyCertificate.Export(X509ContentType.Cert)
+                ResultBA = FoundCert.Export(X509ContentType.Cert)
             End If
 
             UStore.Close()
@@ -1666,13 +1665,13 @@ Again101:
             End If
 
 
-            Dim x4MyCertificate As X509Certificate2 = Nothing
+            Dim FoundCert As X509Certificate2 = Nothing
             Dim toRet As X509Certificate2 = Nothing
 
             If certCollection.Count = 1 Then
-                x4MyCertificate = certCollection(0)
+                FoundCert = certCollection(0)
 
-                toRet = x4MyCertificate
+                toRet = FoundCert
             End If
 
             UStore.Close()
@@ -1695,19 +1694,19 @@ Again101:
 
         Err.Clear()
 
-        Dim ExtEnum99 As X509ExtensionEnumerator = Exts.GetEnumerator
-        Dim Ext99 As X509Extension
-        Do While ExtEnum99.MoveNext
-            Ext99 = ExtEnum99.Current
+        Dim ExtEnum As X509ExtensionEnumerator = Exts.GetEnumerator
+        Dim extNow As X509Extension
+        Do While ExtEnum.MoveNext
+            extNow = ExtEnum.Current
 
-            ExtsName = Trim(LCase(Ext99.Oid.FriendlyName))
-            ExtsValue = Ext99.Oid.Value
+            ExtsName = Trim(LCase(extNow.Oid.FriendlyName))
+            ExtsValue = extNow.Oid.Value
 
 
             If ExtsName = "key usage" Or ExtsValue = "2.5.29.15" Then
                 KeyFound = True
-                Dim ExtKeyUs1 As X509KeyUsageExtension = CType(Ext99, X509KeyUsageExtension)
-                Dim FirstPart As X509KeyUsageFlags = ExtKeyUs1.KeyUsages
+                Dim KeyUsageExt As X509KeyUsageExtension = CType(extNow, X509KeyUsageExtension)
+                Dim FirstPart As X509KeyUsageFlags = KeyUsageExt.KeyUsages
                 FullProperty = Right("000000000000" & Convert.ToString(FirstPart, 2), 8)
 
 
@@ -1754,19 +1753,19 @@ Again101:
 
         Err.Clear()
 
-        Dim ExtEnum99 As X509ExtensionEnumerator = Exts.GetEnumerator
-        Dim Ext99 As X509Extension
-        Do While ExtEnum99.MoveNext
-            Ext99 = ExtEnum99.Current
+        Dim ExtEnum As X509ExtensionEnumerator = Exts.GetEnumerator
+        Dim extNow As X509Extension
+        Do While ExtEnum.MoveNext
+            extNow = ExtEnum.Current
 
-            ExtsName = Trim(LCase(Ext99.Oid.FriendlyName))
-            ExtsValue = Ext99.Oid.Value
+            ExtsName = Trim(LCase(extNow.Oid.FriendlyName))
+            ExtsValue = extNow.Oid.Value
 
 
             If ExtsName = "key usage" Or ExtsValue = "2.5.29.15" Then
                 KeyFound = True
-                Dim ExtKeyUs1 As X509KeyUsageExtension = CType(Ext99, X509KeyUsageExtension)
-                Dim FirstPart As X509KeyUsageFlags = ExtKeyUs1.KeyUsages
+                Dim KeyUsageExt As X509KeyUsageExtension = CType(extNow, X509KeyUsageExtension)
+                Dim FirstPart As X509KeyUsageFlags = KeyUsageExt.KeyUsages
                 FullProperty = Right("000000000000" & Convert.ToString(FirstPart, 2), 8)
 
                 If FullProperty = "10000000" Then
@@ -1960,14 +1959,14 @@ Again101:
             Dim SignedCms As System.Security.Cryptography.Pkcs.SignedCms = Nothing
             Dim CmsSigner As System.Security.Cryptography.Pkcs.CmsSigner = Nothing
             Dim ResultBA(-1) As Byte
-            Dim oid1 As System.Security.Cryptography.Oid = Nothing
+            Dim DigestOid As System.Security.Cryptography.Oid = Nothing
             Dim P7Type As New Oid(P7_DATA_OID)
             Dim P7Attachment As New Oid(P7_SIG_OID)
-            Dim t As String = ""
+            Dim UniqueContainerName As String = ""
             Dim RSA As RSACryptoServiceProvider = Nothing
             Dim CSPKCI As System.Security.Cryptography.CspKeyContainerInfo = Nothing
             Dim ResultBytes(-1) As Byte
-            Dim Done1 As Boolean = False
+            Dim SelravioSignatureDone As Boolean = False
             Dim MoveToFile As String = ""
             Dim Chain As System.Security.Cryptography.X509Certificates.X509Chain = Nothing
 
@@ -2032,53 +2031,53 @@ Again101:
 
             Select Case HashType
                 Case HashTypes.SHA1
-                    oid1 = New Oid("1.3.14.3.2.26")
+                    DigestOid = New Oid("1.3.14.3.2.26")
                     Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA1")
                     Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA1")
                     Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA1")
                 Case HashTypes.SHA256
-                    oid1 = New Oid("2.16.840.1.101.3.4.2.1")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.1")
                     Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                     Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                     Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA256")
                 Case HashTypes.SHA384
-                    oid1 = New Oid("2.16.840.1.101.3.4.2.2")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.2")
                 Case HashTypes.RIPEMD160
-                    oid1 = New Oid("1.3.36.3.2.1")
+                    DigestOid = New Oid("1.3.36.3.2.1")
                 Case HashTypes.SHA512
-                    oid1 = New Oid("2.16.840.1.101.3.4.2.3")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.3")
                 Case Else
-                    oid1 = New Oid("1.3.14.3.2.26")
+                    DigestOid = New Oid("1.3.14.3.2.26")
             End Select
 
 
-            Done1 = False
+            SelravioSignatureDone = False
             Err.Clear()
 
             If HashType = HashTypes.SHA256 Then
                 If CmsSigner.Certificate.HasPrivateKey = True Then
-                    If Trim(t) = "" Then
-                        t = GetUniqueContainerName(CmsSigner.Certificate.Thumbprint)
+                    If Trim(UniqueContainerName) = "" Then
+                        UniqueContainerName = GetUniqueContainerName(CmsSigner.Certificate.Thumbprint)
                     End If
-                    If Trim(t) = "" Then
+                    If Trim(UniqueContainerName) = "" Then
                         RSA = CType(CmsSigner.Certificate.PrivateKey, RSACryptoServiceProvider)
                         CSPKCI = RSA.CspKeyContainerInfo
-                        t = CSPKCI.UniqueKeyContainerName
+                        UniqueContainerName = CSPKCI.UniqueKeyContainerName
                     End If
-                    If Trim(t) = "" Then
-                        t = GetUniqueContainerName(CmsSigner.Certificate.Thumbprint)
+                    If Trim(UniqueContainerName) = "" Then
+                        UniqueContainerName = GetUniqueContainerName(CmsSigner.Certificate.Thumbprint)
                     End If
-                    If Trim(t) = "" Then
+                    If Trim(UniqueContainerName) = "" Then
                         RSA = CType(CmsSigner.Certificate.PrivateKey, RSACryptoServiceProvider)
                         CSPKCI = RSA.CspKeyContainerInfo
-                        t = CSPKCI.UniqueKeyContainerName
+                        UniqueContainerName = CSPKCI.UniqueKeyContainerName
                     End If
 
-                    If InStr(LCase(t), "selravio_") > 0 And Err.Number = 0 Then
-                        If InStr(LCase(t), "selravio_") > 0 Then
-                            ResultBytes = CMS_SelravioSignature(Data, t, HashType, Detached, FileName)
+                    If InStr(LCase(UniqueContainerName), "selravio_") > 0 And Err.Number = 0 Then
+                        If InStr(LCase(UniqueContainerName), "selravio_") > 0 Then
+                            ResultBytes = CMS_SelravioSignature(Data, UniqueContainerName, HashType, Detached, FileName)
                             If ResultBytes.Length > 1 Then
-                                Done1 = True
+                                SelravioSignatureDone = True
                                 ResultCMSSignature = ResultBytes
                                 ResultBA = ResultCMSSignature
                             End If
@@ -2088,10 +2087,10 @@ Again101:
             End If
 
 
-            If Done1 = True Then
+            If SelravioSignatureDone = True Then
                 GoTo Return_Result
             End If
-            CmsSigner.DigestAlgorithm = oid1
+            CmsSigner.DigestAlgorithm = DigestOid
 
             CmsSigner.SignedAttributes.Add(New System.Security.Cryptography.Pkcs.Pkcs9SigningTime(System.DateTime.Now))
 

@@ -534,15 +534,15 @@ outExit:
 
         Dim InputData() As Byte = {}
         Array.Resize(RecipientList, 0)
-        Dim InputForbidden() As Byte = InputData
+        Dim Result() As Byte = InputData
         If Trim(File2BeEncrypted) <> "" Then
             If File.Exists(File2BeEncrypted) = True Then
-                InputForbidden = EncryptFileWithCerts(File2BeEncrypted, AllChoosenCerts(BitMask, False, True, StorePath, AlwaysStorePath), RecipientList, EncError)
+                Result = EncryptFileWithCerts(File2BeEncrypted, AllChoosenCerts(BitMask, False, True, StorePath, AlwaysStorePath), RecipientList, EncError)
             End If
         End If
 
         Err.Clear()
-        Return InputForbidden
+        Return Result
     End Function
     Public Function EncryptFileWithCerts(File2BeEncrypted As String _
                                          , CertCollection As X509Certificate2Collection _
@@ -773,15 +773,14 @@ RetIMP:
         If IssuerFilter <> "" Then
             If CertCol.Count > 0 Then
                 If Err.Number = 0 Then
-                    Dim sum As New X509Certificate2Collection
+                    Dim NewCC As New X509Certificate2Collection
                     For Each oX In CertCol
                         If oX Is Nothing = False Then
 
                             Dim exts As X509ExtensionCollection = oX.Extensions
-                            Dim rennv As X509ExtensionEnumerator = exts.GetEnumerator
-                            While rennv.MoveNext
-                                ExtensionNow = rennv.Current
-                                Dim OID_NAME As String = ExtensionNow.Oid.FriendlyName
+                            Dim ExtEnum As X509ExtensionEnumerator = exts.GetEnumerator
+                            While ExtEnum.MoveNext
+                                ExtensionNow = ExtEnum.Current
                                 If ExtensionNow.Oid.FriendlyName = "Authority Key Identifier" Or ExtensionNow.Oid.Value = "2.5.29.35" Then
                                     Err.Clear()
                                     Dim rd() As Byte = ExtensionNow.RawData
@@ -792,7 +791,7 @@ RetIMP:
                                             If myHex Is Nothing = True Then myHex = ""
                                             If myHex <> "" Then
                                                 If InStr(myHex, IssuerFilter) > 0 Then
-                                                    sum.Add(oX)
+                                                    NewCC.Add(oX)
                                                     Exit While
                                                 Else
                                                     Exit While
@@ -807,7 +806,7 @@ RetIMP:
 
                         End If
                     Next
-                    CertCol = sum
+                    CertCol = NewCC
                 End If
             End If
 
@@ -818,17 +817,17 @@ RetIMP:
         If CertFilter <> "" Then
             If CertCol.Count > 0 Then
                 If Err.Number = 0 Then
-                    Dim sum As New X509Certificate2Collection
+                    Dim NewCC As New X509Certificate2Collection
                     For Each oX In CertCol
                         If oX Is Nothing = False Then
-                            Dim Subj As String = ""
-                            Subj = LCase(Trim(oX.IssuerName.Name))
-                            If InStr(Replace(Subj, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
-                                sum.Add(oX)
+                            Dim IssName As String = ""
+                            IssName = LCase(Trim(oX.IssuerName.Name))
+                            If InStr(Replace(IssName, " ", ""), LCase(Replace(CertFilter, " ", ""))) > 0 Then
+                                NewCC.Add(oX)
                             End If
                         End If
                     Next
-                    CertCol = sum
+                    CertCol = NewCC
                 End If
             End If
         End If
@@ -837,7 +836,7 @@ RetIMP:
         If ForceTimeExpriration = True Then
             If CertCol.Count > 0 Then
                 If Err.Number = 0 Then
-                    Dim sum As New X509Certificate2Collection
+                    Dim NewCC As New X509Certificate2Collection
                     For Each oX In CertCol
                         If oX Is Nothing = False Then
 
@@ -847,18 +846,18 @@ RetIMP:
                             MyNoAfter = oX.NotAfter
                             MyNoBefore = oX.NotBefore
 
-                            Dim i = DateDiff(DateInterval.Day, Today, MyNoAfter) - 1
-                            Dim i2 = DateDiff(DateInterval.Day, MyNoBefore, Today) + 1
+                            Dim DeadDaysCount = DateDiff(DateInterval.Day, Today, MyNoAfter) - 1
+                            Dim AliveDaysCount = DateDiff(DateInterval.Day, MyNoBefore, Today) + 1
 
-                            If i2 > 0 And i > 0 Then
-                                sum.Add(oX)
+                            If AliveDaysCount > 0 And DeadDaysCount > 0 Then
+                                NewCC.Add(oX)
 
                             End If
 
 
                         End If
                     Next
-                    CertCol = sum
+                    CertCol = NewCC
                 End If
             End If
         End If
@@ -1108,15 +1107,15 @@ RetIMP:
         Dim HasKeyUsage As Boolean = False
         Dim RetBool As Boolean = False
         Err.Clear()
-        Dim rennv As X509ExtensionEnumerator = exts.GetEnumerator
-        While rennv.MoveNext
-            Dim extNow As X509Extension = rennv.Current
+        Dim ExtEnum As X509ExtensionEnumerator = exts.GetEnumerator
+        While ExtEnum.MoveNext
+            Dim extNow As X509Extension = ExtEnum.Current
             XName = Trim(LCase(extNow.Oid.FriendlyName))
             XOIdValue = extNow.Oid.Value
             If XName = "key usage" Or XOIdValue = "2.5.29.15" Then
                 HasKeyUsage = True
-                Dim MyExt As X509KeyUsageExtension = extNow
-                Dim KU As X509KeyUsageFlags = MyExt.KeyUsages
+                Dim KeyUsageExt As X509KeyUsageExtension = extNow
+                Dim KU As X509KeyUsageFlags = KeyUsageExt.KeyUsages
                 XBool = Right("000000000000" & Convert.ToString(KU, 2), 8)
                 If XBool = "10000000" Then RetBool = True : Exit While
                 If Left(Right(XBool, 7), 1) = "1" Then RetBool = True
@@ -1141,15 +1140,15 @@ RetIMP:
         Dim HasKeyUsage As Boolean = False
         Dim RetBool As Boolean = True
         Err.Clear()
-        Dim rennv As X509ExtensionEnumerator = exts.GetEnumerator
-        While rennv.MoveNext
-            Dim extNow As X509Extension = rennv.Current
+        Dim ExtEnum As X509ExtensionEnumerator = exts.GetEnumerator
+        While ExtEnum.MoveNext
+            Dim extNow As X509Extension = ExtEnum.Current
             XName = Trim(LCase(extNow.Oid.FriendlyName))
             XOIdValue = extNow.Oid.Value
             If XName = "key usage" Or XOIdValue = "2.5.29.15" Then
                 HasKeyUsage = True
-                Dim MyExt As X509KeyUsageExtension = extNow
-                Dim KU As X509KeyUsageFlags = MyExt.KeyUsages
+                Dim KeyUsageExt As X509KeyUsageExtension = extNow
+                Dim KU As X509KeyUsageFlags = KeyUsageExt.KeyUsages
                 XBool = Right("000000000000" & Convert.ToString(KU, 2), 8)
                 If XBool = "10000000" Then RetBool = False : Exit While
                 If Left(Right(XBool, 7), 1) = "1" Then RetBool = False
@@ -1608,9 +1607,9 @@ RetIMP:
             Dim cms As SignedCms = Nothing
             Dim Signer As CmsSigner = Nothing
             Dim signPKCS7 As Byte() = {}
-            Dim Hasho As Oid = Nothing
-            Dim Base64 As New Oid("1.2.840.113549.1.7.1")
-            Dim PKCS7 As New Oid("1.2.840.113549.1.7.2")
+            Dim DigestOid As Oid = Nothing
+            Dim P7Type As New Oid("1.2.840.113549.1.7.1")
+            Dim P7Attachment As New Oid("1.2.840.113549.1.7.2")
             Dim UniqueContainerName As String = ""
             Dim RSAProv As RSACryptoServiceProvider = Nothing
             Dim CSPKE As CspKeyContainerInfo = Nothing
@@ -1618,7 +1617,7 @@ RetIMP:
             Dim SelravioSignatureDone As Boolean = False
             Dim PrintedFileName As String = ""
             Dim Ch As X509Chain = Nothing
-            Base64 = PKCS7
+            P7Type = P7Attachment
             Dim retFinalLocal() As Byte = signPKCS7
             Err.Clear()
             If (Data.Length = 0) Or (cInfo.Content.Length = 0) Then
@@ -1672,23 +1671,23 @@ RetIMP:
             End If
             Select Case HashType
                 Case HashTypes.SHA1
-                    Hasho = New Oid("1.3.14.3.2.26")
+                    DigestOid = New Oid("1.3.14.3.2.26")
                     Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA1")
                     Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA1")
                     Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA1")
                 Case HashTypes.SHA256
-                    Hasho = New Oid("2.16.840.1.101.3.4.2.1")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.1")
                     Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                     Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                     Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA256")
                 Case HashTypes.SHA384
-                    Hasho = New Oid("2.16.840.1.101.3.4.2.2")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.2")
                 Case HashTypes.RIPEMD160
-                    Hasho = New Oid("1.3.36.3.2.1")
+                    DigestOid = New Oid("1.3.36.3.2.1")
                 Case HashTypes.SHA512
-                    Hasho = New Oid("2.16.840.1.101.3.4.2.3")
+                    DigestOid = New Oid("2.16.840.1.101.3.4.2.3")
                 Case Else
-                    Hasho = New Oid("1.3.14.3.2.26")
+                    DigestOid = New Oid("1.3.14.3.2.26")
             End Select
             SelravioSignatureDone = False
             Err.Clear()
@@ -1727,7 +1726,7 @@ RetIMP:
             End If
 
             If SelravioSignatureDone = False Then
-                Signer.DigestAlgorithm = Hasho
+                Signer.DigestAlgorithm = DigestOid
                 Signer.SignedAttributes.Add(New Pkcs9SigningTime(DateTime.Now))
                 If FileName <> "" Then
                     If InStr(FileName, "\") > 0 Then FileName = Split(FileName, "\")(UBound(Split(FileName, "\")))
