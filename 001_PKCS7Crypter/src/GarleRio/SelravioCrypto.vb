@@ -212,7 +212,7 @@ Public Class SelravioCrypto
         Dim fing As String = SerialNumberFirstTimeStampingCert(False)
         Dim certpath As String = ""
 
-        Dim hashbytes As Byte() = Hash("Selravio", 2)
+        Dim hashbytes As Byte() = Hash("Selravio", HashTypes.SHA256)
 
         fing = "0154"
         Dim testbytes(1) As Byte
@@ -239,15 +239,15 @@ Public Class SelravioCrypto
             Dim myalg = Nothing
             'the user entry is actually a string from enumerations, so it is converted to an integer
             Select Case HashType
-                Case 1
+                Case HashTypes.SHA1
                     myalg = New Security.Cryptography.SHA1Managed
-                Case 2
+                Case HashTypes.SHA256
                     myalg = New Security.Cryptography.SHA256Managed
-                Case 3
+                Case HashTypes.SHA384
                     myalg = New Security.Cryptography.SHA384Managed
-                Case 4
+                Case HashTypes.RIPEMD160
                     myalg = New Security.Cryptography.RIPEMD160Managed
-                Case 5
+                Case HashTypes.SHA512
                     myalg = New Security.Cryptography.SHA512Managed
                 Case Else
                     myalg = New Security.Cryptography.SHA1Managed
@@ -382,8 +382,7 @@ Public Class SelravioCrypto
         Get
             Dim theCert As X509Certificate = Nothing
             Dim Key As RSACryptoServiceProvider = Nothing
-            Dim outKey As Byte() = {}
-            Dim myarray As Byte() = outKey
+            Dim myarray As Byte() = {}
             If Replace(Trim(SerialNumber), " ", "") = "" And _
                 Replace(Trim(FingerPrint), " ", "") = "" Then
                 SerialNumber = SerialNumberFirstCert("", "", "", True)
@@ -424,8 +423,7 @@ Public Class SelravioCrypto
         Get
             Dim theCert As X509Certificate = Nothing
             Dim Key As RSACryptoServiceProvider = Nothing
-            Dim outKey As Byte() = {}
-            Dim myarray As Byte() = outKey
+            Dim myarray As Byte() = {}
             If Replace(Trim(SerialNumber), " ", "") = "" And _
                 Replace(Trim(FingerPrint), " ", "") = "" Then
                 SerialNumber = SerialNumberFirstCert("", "", "", True)
@@ -498,8 +496,8 @@ Public Class SelravioCrypto
         Dim myStoreName As String = "My"
         Dim myCertCollection = Nothing
         Dim myCert = Nothing
-        Dim theCspParams = Nothing
-        Dim mybool As Boolean = False
+        Dim CapiCert = Nothing
+        Dim CertFound As Boolean = False
         Dim CertString As String = ""
         Dim removeChars As Char() = New Char(2) {ControlChars.Lf, ControlChars.Cr, ControlChars.NullChar}
         Dim CertB64ByteArray As Byte() = {}
@@ -508,7 +506,7 @@ Public Class SelravioCrypto
         Dim i As Integer = 0
         Dim myProv As String = ""
         Dim myMaxLoop As Integer = 0
-        Dim RetryWithOtherPRovidertype As Boolean = False
+        Dim GotKeyByNET As Boolean = False
         Dim returnvalue As Boolean
         ' With neither a serial nor a thumbprint, the first certificate with a private key is
         ' used: a time-valid one if any exists, else any.
@@ -544,11 +542,11 @@ Public Class SelravioCrypto
         ' With a PIN the .NET path is skipped, because only the CspParameters route below can hand
         ' the PIN to the provider.
         If Trim(_PIN) = "" Then
-            RetryWithOtherPRovidertype = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
+            GotKeyByNET = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
         Else
-            RetryWithOtherPRovidertype = False
+            GotKeyByNET = False
         End If
-        If RetryWithOtherPRovidertype = True Then
+        If GotKeyByNET = True Then
             returnvalue = True
 
         Else
@@ -568,7 +566,7 @@ Public Class SelravioCrypto
                                 If Trim(myCert.serialnumber) <> "" Then
                                     If Err.Number = 0 Then
                                         If LCase(Replace(SerialNumber, " ", "")) = LCase(Replace(myCert.serialnumber, " ", "")) Then
-                                            mybool = True
+                                            CertFound = True
                                             ' FingerPrint is replaced by the store's thumbprint
                                             ' even on a serial match. This way the PIN cache below
                                             ' and the SignHashBA fallback always get a thumbprint,
@@ -576,12 +574,12 @@ Public Class SelravioCrypto
                                             FingerPrint = myCert.Thumbprint
                                             lastPrivateKeyFinger = FingerPrint
                                             logge("Found Cert")
-                                            theCspParams = myCert
+                                            CapiCert = myCert
                                             Exit For
                                         ElseIf LCase(Replace(FingerPrint, " ", "")) = LCase(Replace(myCert.Thumbprint, " ", "")) Then
-                                            mybool = True
+                                            CertFound = True
                                             logge("Found Cert")
-                                            theCspParams = myCert
+                                            CapiCert = myCert
 
                                             FingerPrint = myCert.Thumbprint
                                             lastPrivateKeyFinger = FingerPrint
@@ -601,7 +599,7 @@ Public Class SelravioCrypto
 
             ' Not found in the current-user store, so the same search is repeated in the
             ' local-machine store.
-            If Not mybool Then
+            If Not CertFound Then
                 myStore.close()
                 myStore = Nothing
                 myCertCollection = Nothing
@@ -618,17 +616,17 @@ Public Class SelravioCrypto
                                     If Trim(myCert.serialnumber) <> "" Then
                                         If Err.Number = 0 Then
                                             If LCase(Replace(SerialNumber, " ", "")) = LCase(Replace(myCert.serialnumber, " ", "")) Then
-                                                mybool = True
+                                                CertFound = True
                                                 FingerPrint = myCert.Thumbprint
                                                 lastPrivateKeyFinger = FingerPrint
                                                 logge("Found Cert")
-                                                theCspParams = myCert
+                                                CapiCert = myCert
 
                                                 Exit For
                                             ElseIf LCase(Replace(FingerPrint, " ", "")) = LCase(Replace(myCert.Thumbprint, " ", "")) Then
-                                                mybool = True
+                                                CertFound = True
                                                 logge("Found Cert")
-                                                theCspParams = myCert
+                                                CapiCert = myCert
                                                 FingerPrint = myCert.Thumbprint
                                                 lastPrivateKeyFinger = FingerPrint
                                                 Exit For
@@ -645,11 +643,11 @@ Public Class SelravioCrypto
                 End If
             End If
 
-            If Not mybool Then 'something went wrong, use older method
+            If Not CertFound Then 'something went wrong, use older method
                 returnvalue = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
             End If
 
-            If mybool Then
+            If CertFound Then
                 If FingerPrint <> "" Then
                     If _PIN = "" Then
                         _PIN = PermCache(Replace(FingerPrint, " ", ""))
@@ -662,7 +660,7 @@ Public Class SelravioCrypto
 
                 ' Base64 export of the CAPICOM certificate. Trailing CR, LF and NUL characters are
                 ' trimmed before decoding, so that Convert.FromBase64String gets only Base64 text.
-                CertString = theCspParams.Export(CAPICOM_ENCODE_BASE64)
+                CertString = CapiCert.Export(CAPICOM_ENCODE_BASE64)
 
                 If CertString <> "" And Err.Number = 0 Then
                     CertString = CertString.TrimEnd(removeChars)
@@ -686,9 +684,9 @@ Public Class SelravioCrypto
                         For i = 1 To myMaxLoop
                             cParams = Nothing
                             cParams = New CspParameters()
-                            cParams.KeyContainerName = theCspParams.PrivateKey.ContainerName
+                            cParams.KeyContainerName = CapiCert.PrivateKey.ContainerName
                             logge("KeyContainerName: " & cParams.KeyContainerName)
-                            myProv = theCspParams.PrivateKey.ProviderName()
+                            myProv = CapiCert.PrivateKey.ProviderName()
                             If i = 1 Or RSAAESexists = False Then
                                 ' On the first pass, keys held by the Enhanced provider are opened
                                 ' through the RSA and AES provider (type 24, PROV_RSA_AES),
@@ -699,11 +697,11 @@ Public Class SelravioCrypto
                                     cParams.ProviderType = 24
                                 Else
                                     cParams.ProviderName = myProv
-                                    cParams.ProviderType = Convert.ToInt32(theCspParams.PrivateKey.ProviderType)
+                                    cParams.ProviderType = Convert.ToInt32(CapiCert.PrivateKey.ProviderType)
                                 End If
                             Else
                                 cParams.ProviderName = myProv
-                                cParams.ProviderType = Convert.ToInt32(theCspParams.PrivateKey.ProviderType)
+                                cParams.ProviderType = Convert.ToInt32(CapiCert.PrivateKey.ProviderType)
                             End If
 
                             logge("ProviderName: " & cParams.ProviderName)
@@ -711,19 +709,19 @@ Public Class SelravioCrypto
 
                             ' CAPICOM KeySpec 1 is AT_KEYEXCHANGE and 2 is AT_SIGNATURE; unknown
                             ' values are treated as key exchange.
-                            Select Case theCspParams.PrivateKey.KeySpec
-                                Case 1
-                                    cParams.KeyNumber = Fix(CAPICOM_KEY_SPEC_KEYEXCHANGE)
-                                    key_Number = Fix(CAPICOM_KEY_SPEC_KEYEXCHANGE)
-                                Case 2
-                                    cParams.KeyNumber = Fix(CAPICOM_KEY_SPEC_SIGNATURE)
-                                    key_Number = Fix(CAPICOM_KEY_SPEC_SIGNATURE)
+                            Select Case CapiCert.PrivateKey.KeySpec
+                                Case CAPICOM_KEY_SPEC_KEYEXCHANGE
+                                    cParams.KeyNumber = CAPICOM_KEY_SPEC_KEYEXCHANGE
+                                    key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE
+                                Case CAPICOM_KEY_SPEC_SIGNATURE
+                                    cParams.KeyNumber = CAPICOM_KEY_SPEC_SIGNATURE
+                                    key_Number = CAPICOM_KEY_SPEC_SIGNATURE
                                 Case Else
-                                    cParams.KeyNumber = Fix(1)
-                                    key_Number = Fix(1)
+                                    cParams.KeyNumber = CAPICOM_KEY_SPEC_KEYEXCHANGE
+                                    key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE
                             End Select
                             logge("KeyNumber: " & key_Number)
-                            If theCspParams.PrivateKey.IsMachineKeyset = True Then
+                            If CapiCert.PrivateKey.IsMachineKeyset = True Then
                                 cParams.Flags = CspProviderFlags.UseMachineKeyStore
                             End If
                             ' A known PIN is handed over as KeyPassword, and NoPrompt is set so
@@ -744,20 +742,20 @@ Public Class SelravioCrypto
                             If Err.Number <> 0 Then
                                 logge("Problems with Keynumber " & key_Number & " Error: " & Err.Number & " : " & Err.Description)
                                 Err.Clear()
-                                If key_Number = 1 Then
-                                    key_Number = 2
+                                If key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE Then
+                                    key_Number = CAPICOM_KEY_SPEC_SIGNATURE
                                 Else
-                                    key_Number = 1
+                                    key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE
                                 End If
                                 cParams.KeyNumber = key_Number
                                 Err.Clear()
                                 PrivateKey = New RSACryptoServiceProvider(cParams)
                                 If Err.Number <> 0 Or PrivateKey.KeySize < 100 Then
                                     logge("Problems with Keynumber " & key_Number)
-                                    If key_Number = 1 Then
-                                        key_Number = 2
+                                    If key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE Then
+                                        key_Number = CAPICOM_KEY_SPEC_SIGNATURE
                                     Else
-                                        key_Number = 1
+                                        key_Number = CAPICOM_KEY_SPEC_KEYEXCHANGE
                                     End If
                                     cParams.KeyNumber = key_Number
                                     Err.Clear()
@@ -803,7 +801,7 @@ Public Class SelravioCrypto
             End If
             myStore.close()
             myStore = Nothing
-            theCspParams = Nothing
+            CapiCert = Nothing
             myCert = Nothing
             myCertCollection = Nothing
         End If
@@ -848,17 +846,17 @@ Public Class SelravioCrypto
         Get
             On Error Resume Next
             Dim cert As X509Certificate = Nothing
-            Dim outkey As String
+            Dim returnSerial As String
             If File.Exists(PFXPath) Then
                 If Trim(pass) = "" Then
                     cert = New X509Certificate(PFXPath)
                 Else
                     cert = New X509Certificate(PFXPath, pass)
                 End If
-                outkey = UCase(Replace(Bytes2hex(cert.GetSerialNumber, True), " ", ""))
+                returnSerial = UCase(Replace(Bytes2hex(cert.GetSerialNumber, True), " ", ""))
             End If
             Err.Clear()
-            Return outkey
+            Return returnSerial
         End Get
     End Property
     ''' <summary>
@@ -872,9 +870,7 @@ Public Class SelravioCrypto
         Dim myObj = Nothing
         Dim resultstring As String = ""
 
-        Dim returnbytes(-1) As Byte
-        Dim returnstring(-1) As Byte
-        Dim returnByteArry As Byte() = returnbytes
+        Dim returnByteArry(-1) As Byte
         hexstring = Bytes2hex(Hash, False)
         Err.Clear()
         myObj = CreateObject("aloahacsp.selravio_csp")
@@ -882,8 +878,7 @@ Public Class SelravioCrypto
             myObj.forcetimestamp = True
             If Err.Number = 0 Then
                 resultstring = myObj.POSTURL(URL, hexstring, "")
-                returnstring = Crypto.Str2ByteArray(resultstring)
-                returnByteArry = returnstring
+                returnByteArry = Crypto.Str2ByteArray(resultstring)
 
             End If
 
@@ -902,11 +897,11 @@ Public Class SelravioCrypto
                                                     Optional ByVal Detached As Boolean = True) As Byte()
         Get
             On Error Resume Next
-            Dim mystr As New UnicodeEncoding
-            Dim kb As Byte() = mystr.GetBytes(Data)
-            Dim fb As Byte() = CMS_Signature(CertificateSerialNumber, kb, HashType, Detached)
+            Dim TextEncoding As New UnicodeEncoding
+            Dim DataBytes As Byte() = TextEncoding.GetBytes(Data)
+            Dim SignatureBytes As Byte() = CMS_Signature(CertificateSerialNumber, DataBytes, HashType, Detached)
             Err.Clear()
-            Return fb
+            Return SignatureBytes
         End Get
     End Property
 
@@ -920,11 +915,11 @@ Public Class SelravioCrypto
                                             Optional ByVal Detached As Boolean = True) As Byte()
         Get
             On Error Resume Next
-            Dim mystr As New ASCIIEncoding
-            Dim kb As Byte() = mystr.GetBytes(Data)
-            Dim fb As Byte() = CMS_Signature(CertificateSerialNumber, kb, HashType, Detached)
+            Dim TextEncoding As New ASCIIEncoding
+            Dim DataBytes As Byte() = TextEncoding.GetBytes(Data)
+            Dim SignatureBytes As Byte() = CMS_Signature(CertificateSerialNumber, DataBytes, HashType, Detached)
             Err.Clear()
-            Return fb
+            Return SignatureBytes
         End Get
     End Property
     ReadOnly Property VB6Signature(ByVal CertificateSerialNumber As String,
@@ -938,9 +933,9 @@ Public Class SelravioCrypto
             _DoNotIncludeSignedAttributes = True
             ' The flag stays set on this instance, so later signatures and countersignatures made
             ' by it also omit the signing time.
-            Dim fb As Byte() = CMS_Signature(CertificateSerialNumber, UniCodeData, HashType, Detached)
+            Dim SignatureBytes As Byte() = CMS_Signature(CertificateSerialNumber, UniCodeData, HashType, Detached)
             Err.Clear()
-            Return fb
+            Return SignatureBytes
         End Get
     End Property
     ''' <summary>
@@ -958,7 +953,7 @@ Public Class SelravioCrypto
             Dim theCert As Security.Cryptography.X509Certificates.X509Certificate2 = Nothing
             Dim returnByteArry As Byte() = Nothing
             If UniCodeData.Length > 0 Then
-                Dim messsageString As New ContentInfo(UniCodeData)
+                Dim myContentInfo As New ContentInfo(UniCodeData)
                 Dim signedCms As SignedCms = Nothing
                 Dim certCollection As X509Certificate2Collection = Nothing
                 Dim Signer As CmsSigner = Nothing
@@ -985,15 +980,15 @@ Public Class SelravioCrypto
                             tempShaName = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", False).GetValue("HashName")
                         End If
                         If InStr(tempShaName, "256") > 0 Then
-                            HashType = 2
+                            HashType = HashTypes.SHA256
                         ElseIf InStr(tempShaName, "384") > 0 Then
-                            HashType = 3
+                            HashType = HashTypes.SHA384
                         ElseIf InStr(tempShaName, "512") > 0 Then
-                            HashType = 5
+                            HashType = HashTypes.SHA512
                         ElseIf InStr(tempShaName, "160") > 0 Then
-                            HashType = 4
+                            HashType = HashTypes.RIPEMD160
                         Else
-                            HashType = 1
+                            HashType = HashTypes.SHA1
                         End If
                     End If
                     ' A missing CSP key must not stop the signing below.
@@ -1018,7 +1013,7 @@ Public Class SelravioCrypto
                             Signer = New CmsSigner(theCert)
 
                             Select Case HashType
-                                Case 1
+                                Case HashTypes.SHA1
                                     Signer.DigestAlgorithm = New Oid("1.3.14.3.2.26")
                                     ' SHA-1 and SHA-256 choices are written back to HashName in
                                     ' all three registry locations, so later registry-driven calls
@@ -1027,18 +1022,18 @@ Public Class SelravioCrypto
                                     Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA1")
                                     Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA1")
 
-                                Case 2
+                                Case HashTypes.SHA256
                                     Signer.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.1")
                                     Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                                     Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", True).SetValue("HashName", "SHA256")
                                     Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Wow6432Node\Selravio\CSP", True).SetValue("HashName", "SHA256")
-                                Case 3
+                                Case HashTypes.SHA384
                                     Signer.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.2")
-                                Case 4
+                                Case HashTypes.RIPEMD160
                                     Signer.DigestAlgorithm = New Oid("1.3.36.3.2.1")
-                                Case 5
+                                Case HashTypes.SHA512
                                     Signer.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.3")
-                                Case 99 'use registry value
+                                Case HashTypes.Registry 'use registry value
                                     tempShaName = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Selravio\CSP", False).GetValue("HashName")
                                     If tempShaName = "" Then
                                         tempShaName = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Selravio\CSP", False).GetValue("HashName")
@@ -1085,7 +1080,7 @@ Public Class SelravioCrypto
                                     ' the user.
                                     Signer.IncludeOption = X509IncludeOption.WholeChain
                                     Err.Clear()
-                                    signedCms = New SignedCms(messsageString, Detached)
+                                    signedCms = New SignedCms(myContentInfo, Detached)
                                     signedCms.ComputeSignature(Signer, True)
                                     If Err.Number = 0 Then
                                         returnsig = signedCms.Encode
@@ -1095,7 +1090,7 @@ Public Class SelravioCrypto
                                         Err.Clear()
                                         Signer.IncludeOption = X509IncludeOption.EndCertOnly
                                         Err.Clear()
-                                        signedCms = New SignedCms(messsageString, Detached)
+                                        signedCms = New SignedCms(myContentInfo, Detached)
                                         signedCms.ComputeSignature(Signer, True)
 
                                         If Err.Number = 0 Then
@@ -1149,22 +1144,22 @@ Public Class SelravioCrypto
                                 Signer = New CmsSigner(theCert)
                                 Dim DigestOid As Oid
                                 Select Case HashType
-                                    Case 1
+                                    Case HashTypes.SHA1
                                         DigestOid = New Oid("1.3.14.3.2.26")
-                                    Case 2
+                                    Case HashTypes.SHA256
                                         DigestOid = New Oid("2.16.840.1.101.3.4.2.1")
-                                    Case 3
+                                    Case HashTypes.SHA384
                                         DigestOid = New Oid("2.16.840.1.101.3.4.2.2")
-                                    Case 4
+                                    Case HashTypes.RIPEMD160
                                         DigestOid = New Oid("1.3.36.3.2.1")
-                                    Case 5
+                                    Case HashTypes.SHA512
                                         DigestOid = New Oid("2.16.840.1.101.3.4.2.3")
                                     Case Else
                                         DigestOid = New Oid("1.3.14.3.2.26")
                                 End Select
-                                Dim objTimeStampingAttributeBytes As New Pkcs9SigningTime(DateTime.Now)
+                                Dim SigningTime As New Pkcs9SigningTime(DateTime.Now)
                                 If _DoNotIncludeSignedAttributes = False Then
-                                    Signer.SignedAttributes.Add(objTimeStampingAttributeBytes)
+                                    Signer.SignedAttributes.Add(SigningTime)
                                 End If
                                 If Err.Number = 0 Then
                                     ' The countersignature reuses the digest algorithm of the
@@ -1263,15 +1258,15 @@ Public Class SelravioCrypto
             For i = 1 To AuthenticodeRequest.Length - 10
                 If AuthenticodeRequest(i) = 6 Then
                     If AuthenticodeRequest(i + 1) = 9 Then
-                        If AuthenticodeRequest(i + 2) = CByte(Val("&H2A")) Then
-                            If AuthenticodeRequest(i + 3) = CByte(Val("&H86")) Then
-                                If AuthenticodeRequest(i + 4) = CByte(Val("&H48")) Then
-                                    If AuthenticodeRequest(i + 5) = CByte(Val("&H86")) Then
-                                        If AuthenticodeRequest(i + 6) = CByte(Val("&HF7")) Then
-                                            If AuthenticodeRequest(i + 7) = CByte(Val("&H0D")) Then
-                                                If AuthenticodeRequest(i + 8) = CByte(Val("&H01")) Then
-                                                    If AuthenticodeRequest(i + 9) = CByte(Val("&H07")) Then
-                                                        If AuthenticodeRequest(i + 10) = CByte(Val("&H01")) Then
+                        If AuthenticodeRequest(i + 2) = &H2A Then
+                            If AuthenticodeRequest(i + 3) = &H86 Then
+                                If AuthenticodeRequest(i + 4) = &H48 Then
+                                    If AuthenticodeRequest(i + 5) = &H86 Then
+                                        If AuthenticodeRequest(i + 6) = &HF7 Then
+                                            If AuthenticodeRequest(i + 7) = &H0D Then
+                                                If AuthenticodeRequest(i + 8) = &H01 Then
+                                                    If AuthenticodeRequest(i + 9) = &H07 Then
+                                                        If AuthenticodeRequest(i + 10) = &H01 Then
                                                             ' Skips the eleven OID bytes and the context tag
                                                             ' byte after them, so myrequestofset lands on the
                                                             ' DER length byte of the explicit content wrapper.
@@ -1361,26 +1356,26 @@ Public Class SelravioCrypto
                     ' HashType from the caller is never overridden. The CSP HashName values
                     ' "sha256", "sha-256" and "256" map to 2, and a TSA AuthenticodeHashAlgo value
                     ' of "2" to "5" maps to that HashType.
-                    If HashType = 1 And Trim(LCase(tempshaname)) = "sha256" Then
-                        HashType = 2
+                    If HashType = HashTypes.SHA1 And Trim(LCase(tempshaname)) = "sha256" Then
+                        HashType = HashTypes.SHA256
                     End If
-                    If HashType = 1 And Trim(LCase(tempshaname)) = "sha-256" Then
-                        HashType = 2
+                    If HashType = HashTypes.SHA1 And Trim(LCase(tempshaname)) = "sha-256" Then
+                        HashType = HashTypes.SHA256
                     End If
-                    If HashType = 1 And Trim(LCase(tempshaname)) = "256" Then
-                        HashType = 2
+                    If HashType = HashTypes.SHA1 And Trim(LCase(tempshaname)) = "256" Then
+                        HashType = HashTypes.SHA256
                     End If
-                    If HashType = 1 And Trim(LCase(authcodeshaname)) = "2" Then
-                        HashType = 2
+                    If HashType = HashTypes.SHA1 And Trim(LCase(authcodeshaname)) = "2" Then
+                        HashType = HashTypes.SHA256
                     End If
-                    If HashType = 1 And Trim(LCase(authcodeshaname)) = "3" Then
-                        HashType = 3
+                    If HashType = HashTypes.SHA1 And Trim(LCase(authcodeshaname)) = "3" Then
+                        HashType = HashTypes.SHA384
                     End If
-                    If HashType = 1 And Trim(LCase(authcodeshaname)) = "4" Then
-                        HashType = 4
+                    If HashType = HashTypes.SHA1 And Trim(LCase(authcodeshaname)) = "4" Then
+                        HashType = HashTypes.RIPEMD160
                     End If
-                    If HashType = 1 And Trim(LCase(authcodeshaname)) = "5" Then
-                        HashType = 5
+                    If HashType = HashTypes.SHA1 And Trim(LCase(authcodeshaname)) = "5" Then
+                        HashType = HashTypes.SHA512
                     End If
                     PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                     logge("Hashtype: " & HashType)
@@ -1394,28 +1389,28 @@ Public Class SelravioCrypto
                                 mysignerCMS = New CmsSigner(signingcert)
 
                                 Select Case HashType
-                                    Case 1
+                                    Case HashTypes.SHA1
                                         mysignerCMS.DigestAlgorithm = New Oid("1.3.14.3.2.26")
-                                    Case 2
+                                    Case HashTypes.SHA256
                                         mysignerCMS.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.1")
-                                    Case 3
+                                    Case HashTypes.SHA384
                                         mysignerCMS.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.2")
-                                    Case 4
+                                    Case HashTypes.RIPEMD160
                                         mysignerCMS.DigestAlgorithm = New Oid("1.3.36.3.2.1")
-                                    Case 5
+                                    Case HashTypes.SHA512
                                         mysignerCMS.DigestAlgorithm = New Oid("2.16.840.1.101.3.4.2.3")
                                     Case Else
                                         mysignerCMS.DigestAlgorithm = New Oid("1.3.14.3.2.26")
                                 End Select
-                                Dim objTimeStampingAttributeBytes As New Pkcs9SigningTime(DateTime.Now)
+                                Dim SigningTime As New Pkcs9SigningTime(DateTime.Now)
                                 If _DoNotIncludeSignedAttributes = False Then
-                                    mysignerCMS.SignedAttributes.Add(objTimeStampingAttributeBytes)
+                                    mysignerCMS.SignedAttributes.Add(SigningTime)
                                 End If
                                 If Err.Number = 0 Then
                                     mysignerCMS.IncludeOption = X509IncludeOption.WholeChain
                                     Err.Clear()
                                     Dim myContentInfo As New ContentInfo(attributeBytes)
-                                    Dim myContentMyContentInfoLoS7 As New ContentInfo(myContentInfo.Content)
+                                    Dim StampedContent As New ContentInfo(myContentInfo.Content)
                                     If Err.Number <> 0 Then
                                         PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                                         logge("Error in adding content: " & Err.Description)
@@ -1423,7 +1418,7 @@ Public Class SelravioCrypto
                                     End If
                                     ' Not detached, so the reply embeds the stamped payload as its
                                     ' content, signed with the timestamping certificate.
-                                    myInfoCMS = New SignedCms(myContentMyContentInfoLoS7, False)
+                                    myInfoCMS = New SignedCms(StampedContent, False)
                                     myInfoCMS.ComputeSignature(mysignerCMS, True)
 
                                     If Err.Number = 0 Then
@@ -1442,7 +1437,7 @@ Public Class SelravioCrypto
                                         ' be built.
                                         mysignerCMS.IncludeOption = X509IncludeOption.EndCertOnly
                                         Err.Clear()
-                                        myInfoCMS = New SignedCms(myContentMyContentInfoLoS7, False)
+                                        myInfoCMS = New SignedCms(StampedContent, False)
                                         myInfoCMS.ComputeSignature(mysignerCMS, True)
                                         If Err.Number = 0 Then
                                             returnVal = myInfoCMS.Encode
@@ -1481,14 +1476,14 @@ Public Class SelravioCrypto
     Private ReadOnly Property FindCert(ByVal CertificateSerialNumber As String) As X509Certificate2
         Get
             Try
-                Dim mytry As X509Certificate2
-                mytry = FindCert_old(CertificateSerialNumber, False)
-                ' When the current-user search finds nothing, mytry is Nothing and reading
+                Dim FoundCert As X509Certificate2
+                FoundCert = FindCert_old(CertificateSerialNumber, False)
+                ' When the current-user search finds nothing, FoundCert is Nothing and reading
                 ' SerialNumber throws. The Catch branch then performs the LocalMachine lookup.
-                If Trim(mytry.SerialNumber) = "" Then
-                    mytry = FindCert_old(CertificateSerialNumber, True)
+                If Trim(FoundCert.SerialNumber) = "" Then
+                    FoundCert = FindCert_old(CertificateSerialNumber, True)
                 End If
-                FindCert = mytry
+                FindCert = FoundCert
             Catch ex As Exception
                 PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                 logge("Problem: " & ex.Message)
