@@ -145,24 +145,24 @@ Namespace GarleRio
         ''' <summary>
         ''' Sets OAPERUSERTLIBREG=1 for this process, and with ForAllProcesses also in the user's
         ''' environment. ForceIT rewrites it even when it is already "1". Returns True when the
-        ''' process value reads back as "1". AppProductVersion only holds the variable's value here.
+        ''' process value reads back as "1".
         ''' </summary>
         Private Function setOAPERUSERTLIBREG(Optional ByVal ForAllProcesses As Boolean = False, Optional ForceIT As Boolean = False) As Boolean
 
-            Dim AppProductVersion As String = ""
+            Dim CurrentValue As String = ""
             Dim OurValue As Boolean = False
 
-            AppProductVersion = Environment.GetEnvironmentVariable("OAPERUSERTLIBREG")
+            CurrentValue = Environment.GetEnvironmentVariable("OAPERUSERTLIBREG")
 
 
-            If AppProductVersion <> "1" Or ForceIT Then
+            If CurrentValue <> "1" Or ForceIT Then
                 Environment.SetEnvironmentVariable("OAPERUSERTLIBREG", "1", EnvironmentVariableTarget.Process)
                 If ForAllProcesses Then
                     Environment.SetEnvironmentVariable("OAPERUSERTLIBREG", "1", EnvironmentVariableTarget.User)
                 End If
-                AppProductVersion = ""
-                AppProductVersion = Environment.GetEnvironmentVariable("OAPERUSERTLIBREG")
-                If AppProductVersion = "1" Then
+                CurrentValue = ""
+                CurrentValue = Environment.GetEnvironmentVariable("OAPERUSERTLIBREG")
+                If CurrentValue = "1" Then
                     OurValue = True
                 End If
             Else
@@ -286,7 +286,7 @@ Namespace GarleRio
                 FunctionPointer = GetProcAddress(DLLHandle, MethodName)
                 If Not FunctionPointer = 0 Then
                     QuickInvoke = Marshal.GetDelegateForFunctionPointer(
-                                            CType(FunctionPointer, IntPtr),
+                                            FunctionPointer,
                                             DelegateFunctionType
                                             ).DynamicInvoke()
                 End If

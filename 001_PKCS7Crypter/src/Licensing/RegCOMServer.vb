@@ -198,9 +198,9 @@ Public Class RegCOMServer
     Public Function OaEnablePerUserRegistration() As Boolean
 
         On Error Resume Next
-        Const ConstTPpLib As String = "oleaut32.dll"
+        Const ModuleName As String = "oleaut32.dll"
 
-        Return Object.Equals(QuickInvoke(ConstTPpLib, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
+        Return Object.Equals(QuickInvoke(ModuleName, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
 
     End Function
 
@@ -212,21 +212,21 @@ Public Class RegCOMServer
     Private Function QuickInvoke(ByVal FileName As String, ByVal MethodName As String, ByVal DelegateFunctionType As System.Type) As Object
 
         On Error Resume Next
-        Dim lngHandle As IntPtr = IntPtr.Zero
-        Dim lngPtr As IntPtr = IntPtr.Zero
+        Dim FunctionPointer As IntPtr = IntPtr.Zero
+        Dim DLLHandle As IntPtr = IntPtr.Zero
         Dim objReturnValue As Object = Nothing
 
-        lngPtr = LoadLibrary(FileName)
+        DLLHandle = LoadLibrary(FileName)
 
-        If Not (lngPtr = 0) Then
+        If Not (DLLHandle = 0) Then
 
-            lngHandle = GetProcAddress(lngPtr, MethodName)
+            FunctionPointer = GetProcAddress(DLLHandle, MethodName)
 
-            If Not (lngHandle = 0) Then
-                objReturnValue = GetDelegateForFunctionPointer(CType(lngHandle, IntPtr), DelegateFunctionType).DynamicInvoke(New Object() {})
+            If Not (FunctionPointer = 0) Then
+                objReturnValue = GetDelegateForFunctionPointer(FunctionPointer, DelegateFunctionType).DynamicInvoke(New Object() {})
             End If
 
-            FreeLibrary(lngPtr)
+            FreeLibrary(DLLHandle)
 
         End If
 
@@ -330,7 +330,7 @@ Public Class RegCOMServer
                 lonProcAddress = GetProcAddress(lonLibHandle, "DllUnregisterServer")
             End If
 
-            If lonProcAddress <> IntPtr.Zero AndAlso CallWindowProc(lonProcAddress, CType(0, Int32), CType(0, UInt32), CType(0, UIntPtr), CType(0, IntPtr)) = 0 Then
+            If lonProcAddress <> IntPtr.Zero AndAlso CallWindowProc(lonProcAddress, 0, 0, 0, 0) = 0 Then
                 Return True
             Else
                 Return False

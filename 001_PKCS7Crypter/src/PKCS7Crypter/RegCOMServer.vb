@@ -243,7 +243,7 @@ Public Class RegCOMServer
 		iFuncAddr = GetProcAddress(iLibAddr, MethodName)
 		If (iFuncAddr <> 0) Then
 			oReturn = System.Runtime.InteropServices.Marshal.  _
-			GetDelegateForFunctionPointer(CType(iFuncAddr, IntPtr), DelegateFunctionType).  _
+			GetDelegateForFunctionPointer(iFuncAddr, DelegateFunctionType).  _
 			DynamicInvoke(New Object() {})
 		End If
 
@@ -267,10 +267,10 @@ Public Class RegCOMServer
 
 		' Tracks the pending restore. Each restore clears it first, so "null" is applied only
 		' once.
-		Dim bEC_Change As Boolean = False
+		Dim MappedHKCU As Boolean = False
 		If RegisterGlobally = False Then
 			MapHKCLasses2HKCU()
-			bEC_Change = True
+			MappedHKCU = True
 		End If
 
 		Try
@@ -291,8 +291,8 @@ Public Class RegCOMServer
 				RegisterServer = False
 			End If
 		Catch ex As Exception
-			If bEC_Change Then
-				bEC_Change = False
+			If MappedHKCU Then
+				MappedHKCU = False
 				MapHKCLasses2HKCU("null")
 			End If
 		Finally
@@ -302,20 +302,20 @@ Public Class RegCOMServer
 					FreeLibrary(DllHandle)
 				End If
 
-				If bEC_Change Then
-					bEC_Change = False
+				If MappedHKCU Then
+					MappedHKCU = False
 					MapHKCLasses2HKCU("null")
 				End If
 			Catch ex As Exception
-				If bEC_Change Then
-					bEC_Change = False
+				If MappedHKCU Then
+					MappedHKCU = False
 					MapHKCLasses2HKCU("null")
 				End If
 			End Try
 		End Try
 
-		If bEC_Change Then
-			bEC_Change = False
+		If MappedHKCU Then
+			MappedHKCU = False
 			MapHKCLasses2HKCU("null")
 		End If
 
