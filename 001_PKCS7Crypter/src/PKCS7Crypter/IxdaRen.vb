@@ -5,9 +5,7 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Pkcs
 Imports System.Security.Cryptography.Xml
 Imports System.Security.Cryptography.X509Certificates
-Imports PKC7KeyCrypto.Crypto
 Imports PKC7KeyCrypto.PlainHelper
-Imports PKC7KeyCrypto.LicKey
 
 Namespace PKCS7Crypter
 
