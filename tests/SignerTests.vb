@@ -329,7 +329,7 @@ Public Class SignerTests
             OnUiThread(Sub()
                            Using Window As New TelteFen.CMSSignerForm()
                                Window.Show()
-                               Window.WegToolStripMenuItem.PerformClick()
+                               Window.WebToolStripMenuItem.PerformClick()
                            End Using
                        End Sub)
             Dim Deadline As Date = Now.AddSeconds(10)

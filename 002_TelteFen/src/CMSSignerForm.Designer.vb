@@ -30,13 +30,13 @@ Partial Class CMSSignerForm
         Me.hash = New System.Windows.Forms.ComboBox
         Me.UU = New System.Windows.Forms.CheckBox
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip
-        Me.OpenToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.OpenToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.LicensingToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.EnterLicenseToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CreateCertificateToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.InfoToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        Me.WegToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.WebToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.MenuStrip1.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -107,25 +107,25 @@ Partial Class CMSSignerForm
         '
         'MenuStrip1
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenToolStripMenuItem, Me.LicensingToolStripMenuItem, Me.CreateCertificateToolStripMenuItem, Me.InfoToolStripMenuItem})
+        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem, Me.LicensingToolStripMenuItem, Me.CreateCertificateToolStripMenuItem, Me.InfoToolStripMenuItem})
         Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
         Me.MenuStrip1.Name = "MenuStrip1"
         Me.MenuStrip1.Size = New System.Drawing.Size(357, 24)
         Me.MenuStrip1.TabIndex = 6
         Me.MenuStrip1.Text = "MenuStrip1"
         '
-        'OpenToolStripMenuItem
-        '
-        Me.OpenToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem})
-        Me.OpenToolStripMenuItem.Name = "OpenToolStripMenuItem"
-        Me.OpenToolStripMenuItem.Size = New System.Drawing.Size(37, 20)
-        Me.OpenToolStripMenuItem.Text = "File"
-        '
         'FileToolStripMenuItem
         '
+        Me.FileToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenToolStripMenuItem})
         Me.FileToolStripMenuItem.Name = "FileToolStripMenuItem"
-        Me.FileToolStripMenuItem.Size = New System.Drawing.Size(103, 22)
-        Me.FileToolStripMenuItem.Text = "Open"
+        Me.FileToolStripMenuItem.Size = New System.Drawing.Size(37, 20)
+        Me.FileToolStripMenuItem.Text = "File"
+        '
+        'OpenToolStripMenuItem
+        '
+        Me.OpenToolStripMenuItem.Name = "OpenToolStripMenuItem"
+        Me.OpenToolStripMenuItem.Size = New System.Drawing.Size(103, 22)
+        Me.OpenToolStripMenuItem.Text = "Open"
         '
         'LicensingToolStripMenuItem
         '
@@ -148,16 +148,16 @@ Partial Class CMSSignerForm
         '
         'InfoToolStripMenuItem
         '
-        Me.InfoToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.WegToolStripMenuItem})
+        Me.InfoToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.WebToolStripMenuItem})
         Me.InfoToolStripMenuItem.Name = "InfoToolStripMenuItem"
         Me.InfoToolStripMenuItem.Size = New System.Drawing.Size(40, 20)
         Me.InfoToolStripMenuItem.Text = "Info"
         '
-        'WegToolStripMenuItem
+        'WebToolStripMenuItem
         '
-        Me.WegToolStripMenuItem.Name = "WegToolStripMenuItem"
-        Me.WegToolStripMenuItem.Size = New System.Drawing.Size(152, 22)
-        Me.WegToolStripMenuItem.Text = "Web"
+        Me.WebToolStripMenuItem.Name = "WebToolStripMenuItem"
+        Me.WebToolStripMenuItem.Size = New System.Drawing.Size(152, 22)
+        Me.WebToolStripMenuItem.Text = "Web"
         '
         'CMSSignerForm
         '
@@ -195,8 +195,8 @@ Partial Class CMSSignerForm
     Friend WithEvents LicensingToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents EnterLicenseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents InfoToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents WegToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents OpenToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents WebToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OpenToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents CreateCertificateToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
 End Class

@@ -93,9 +93,6 @@ Err1:
     ''' </summary>
     Public Function PreFilterMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements System.Windows.Forms.IMessageFilter.PreFilterMessage
         On Error Resume Next
-        Dim result As Boolean = False
-
-        Dim eSCFilter As String = ""
         If m.Msg = WM_DROPFILES Then
             ' An index of &HFFFFFFFF (-1) makes DragQueryFile return the number of dropped files
             ' instead of copying a name.
@@ -127,9 +124,6 @@ Err1:
         On Error Resume Next
 
 
-        Dim fbytes As Byte() = {}
-        Dim sCertificates As String = ""
-        Dim destination As String = ""
         If Not CBool(HandleDroppedFilesLock) Then
             HandleDroppedFilesLock = True
             If Len(file) > 0 Then
@@ -156,13 +150,13 @@ Err1:
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         On Error Resume Next
         Dim sign As OpenFileDialog = Nothing, destsign As SaveFileDialog = Nothing
-        Dim sHash() As Byte = {}
+        Dim SignatureBytes() As Byte = {}
         Dim sfile As String = "", destf As String = ""
         Dim bContent() As Byte = {}
         Dim sDoc As String = "", sDescr As String = ""
         Dim BReturn() As Byte = {}
         Button1.Enabled = False
-        Dim bSign As System.Security.Cryptography.Pkcs.SignerInfo
+        Dim Signer As System.Security.Cryptography.Pkcs.SignerInfo
         ' A dropped non-.p7m moves straight to the signing state. A dropped .p7m forces attached
         ' mode and stays in the select state, so the block below opens it.
         If Trim(DragFileName) <> "" Then
@@ -229,7 +223,7 @@ Err2:
 
                     File2beSigned = ""
                     Button1.Text = File2Sign
-                    bSign = Crypto.CMS_Signer(File.ReadAllBytes(sfile), bContent)
+                    Signer = Crypto.CMS_Signer(File.ReadAllBytes(sfile), bContent)
                     If bContent.Count = 0 Then
                         'not a CMS-Signature-File or at least no signer
                         'try to decrypt it!
@@ -278,18 +272,18 @@ Err3:
                         Err.Clear()
                         ' Content is saved only when the signer certificate has a serial number
                         ' and the content is at least two bytes long.
-                        If bSign.Certificate.SerialNumber <> "" And bContent.Count > 1 Then
+                        If Signer.Certificate.SerialNumber <> "" And bContent.Count > 1 Then
                             If Err.Number = 0 Then
-                                For Each c As CryptographicAttributeObject In bSign.SignedAttributes
+                                For Each c As CryptographicAttributeObject In Signer.SignedAttributes
                                     If c.Oid.Value = "1.3.6.1.4.1.311.88.2.1" Or c.Oid.Value = "1.3.6.1.4.1.311.88.2.2" Then
 
                                         If c.Values.Count > 0 Then
 
 
-                                            Dim cc As System.Security.Cryptography.Pkcs.Pkcs9DocumentName = CType(c.Values(0), Pkcs9DocumentName)
-                                            Dim cd As System.Security.Cryptography.Pkcs.Pkcs9DocumentDescription = CType(c.Values(0), Pkcs9DocumentDescription)
-                                            sDoc = Trim(cc.DocumentName)
-                                            sDescr = Trim(cd.DocumentDescription)
+                                            Dim dn As System.Security.Cryptography.Pkcs.Pkcs9DocumentName = CType(c.Values(0), Pkcs9DocumentName)
+                                            Dim dd As System.Security.Cryptography.Pkcs.Pkcs9DocumentDescription = CType(c.Values(0), Pkcs9DocumentDescription)
+                                            sDoc = Trim(dn.DocumentName)
+                                            sDescr = Trim(dd.DocumentDescription)
                                             If Trim(sDoc) <> "" Or Trim(sDescr) <> "" Then
                                                 Exit For
                                             End If
@@ -302,16 +296,16 @@ Err3:
                                 If Trim(sDoc) = "" And Trim(sDescr) = "" Then
 
 
-                                    For Each c As CryptographicAttributeObject In bSign.UnsignedAttributes
+                                    For Each c As CryptographicAttributeObject In Signer.UnsignedAttributes
                                         If c.Oid.Value = "1.3.6.1.4.1.311.88.2.1" Or c.Oid.Value = "1.3.6.1.4.1.311.88.2.2" Then
 
                                             If c.Values.Count > 0 Then
 
 
-                                                Dim cc As System.Security.Cryptography.Pkcs.Pkcs9DocumentName = CType(c.Values(0), Pkcs9DocumentName)
-                                                Dim cd As System.Security.Cryptography.Pkcs.Pkcs9DocumentDescription = CType(c.Values(0), Pkcs9DocumentDescription)
-                                                sDoc = Trim(cc.DocumentName)
-                                                sDescr = Trim(cd.DocumentDescription)
+                                                Dim dn As System.Security.Cryptography.Pkcs.Pkcs9DocumentName = CType(c.Values(0), Pkcs9DocumentName)
+                                                Dim dd As System.Security.Cryptography.Pkcs.Pkcs9DocumentDescription = CType(c.Values(0), Pkcs9DocumentDescription)
+                                                sDoc = Trim(dn.DocumentName)
+                                                sDescr = Trim(dd.DocumentDescription)
                                                 If Trim(sDoc) <> "" Or Trim(sDescr) <> "" Then
                                                     Exit For
                                                 End If
@@ -365,7 +359,7 @@ Err4:
                                     MsgBox("Orignally signed file: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "written", MsgBoxStyle.SystemModal Or MsgBoxStyle.Information, "OK")
                                     If CommandlineFile <> "" Then
                                         If File.Exists(CommandlineFile) Then
-                                            ' Form1_Load checks DoExit after its own Button1_Click
+                                            ' CMSSignerForm_Load checks DoExit after its own Button1_Click
                                             ' call, so a run started with a file closes once the
                                             ' content is written.
                                             DoExit = True
@@ -432,21 +426,21 @@ Err5:
                     End If
                     ' RadioButton2 selects a detached signature; UU selects UU encoding of the
                     ' output.
-                    sHash = Crypto.CMS_Signature(File2beSigned, Nothing, My.Settings.hash, RadioButton2.Checked, File2beSigned, "", UU.Checked)
+                    SignatureBytes = Crypto.CMS_Signature(File2beSigned, Nothing, My.Settings.hash, RadioButton2.Checked, File2beSigned, "", UU.Checked)
                     Application.DoEvents()
                     ' An existing target is deleted only after signing has produced its bytes.
-                    If File.Exists(destf) And sHash.Count > 100 Then
+                    If File.Exists(destf) And SignatureBytes.Count > 100 Then
                         File.Delete(destf)
                     End If
 
                     Err.Clear()
                     ' A result of 100 bytes or fewer is treated as a failed signature, and nothing
                     ' is written.
-                    If sHash.Count > 100 Then
+                    If SignatureBytes.Count > 100 Then
 
                         If Err.Number = 0 Then
 
-                            File.WriteAllBytes(destf, sHash)
+                            File.WriteAllBytes(destf, SignatureBytes)
                             If Err.Number <> 0 Then
                                 MsgBox("File: " & vbCrLf & vbCrLf & destf & vbCrLf & vbCrLf & "could not be written", MsgBoxStyle.SystemModal Or MsgBoxStyle.Critical, "Error")
                                 GoTo Disaster5
@@ -478,7 +472,7 @@ NoLicense:
     Dim CommandlineFile As String = ""
     Dim DoExit As Boolean = False
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub CMSSignerForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         On Error Resume Next
         Dim s As String = ""
         CommandlineFile = ""
@@ -625,7 +619,7 @@ Err1:
 
     Private Sub hash_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles hash.SelectedIndexChanged
         On Error Resume Next
-        ' The +1 keeps the stored value 1-based, matching the rule in Form1_Load.
+        ' The +1 keeps the stored value 1-based, matching the rule in CMSSignerForm_Load.
         My.Settings.hash = hash.SelectedIndex + 1
         My.Settings.Save()
 Err1:
@@ -644,10 +638,10 @@ Err1:
 
 
 
-        FileToolStripMenuItem.ShortcutKeyDisplayString = "CTRL-O"
-        FileToolStripMenuItem.ShowShortcutKeys = True
-        ' Ctrl+O runs FileToolStripMenuItem_Click.
-        FileToolStripMenuItem.ShortcutKeys = (Keys.Control Or Keys.O)
+        OpenToolStripMenuItem.ShortcutKeyDisplayString = "CTRL-O"
+        OpenToolStripMenuItem.ShowShortcutKeys = True
+        ' Ctrl+O runs OpenToolStripMenuItem_Click.
+        OpenToolStripMenuItem.ShortcutKeys = (Keys.Control Or Keys.O)
 
     End Sub
 
@@ -674,7 +668,7 @@ Err1:
         Err.Clear()
     End Sub
 
-    Private Sub WegToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles WegToolStripMenuItem.Click
+    Private Sub WebToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles WebToolStripMenuItem.Click
         On Error Resume Next
         OpenURL("http://www.signer-vendor.example/security-solutions/cms-signer/")
 Err1:
@@ -685,7 +679,7 @@ Err1:
     ''' The handler returns to the select state and clears CommandlineFile, so the open dialog
     ''' always appears.
     ''' </summary>
-    Private Sub FileToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileToolStripMenuItem.Click
+    Private Sub OpenToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OpenToolStripMenuItem.Click
         On Error Resume Next
         Button1.Text = File2Sign
         CommandlineFile = ""
